@@ -58,9 +58,9 @@ Friend Class CustomEncryptionOutFilter
     Public Overrides Sub SecureMessage(envelope As SoapEnvelope, security As Microsoft.Web.Services3.Security.Security)
         Dim userToken As UsernameToken = Nothing
         Dim authSecurityToken As BinarySecurityToken = Nothing
-        ' PLAIN_PASSWORD sends the Base64 SHA-1 of the password. Any mode other than this one and
+        ' PASSWORD_HASH sends the Base64 SHA-1 of the password. Any mode other than this one and
         ' AUTH_TOKEN sends the password as plain text.
-        If m_transmissionSecurityMode = Transmitter.TransmissionSecurityMode.PLAIN_PASSWORD Then
+        If m_transmissionSecurityMode = Transmitter.TransmissionSecurityMode.PASSWORD_HASH Then
             m_logger.logInfo("(CustomEncryptionOutFilter:SecureMessage) Adding hashed password.")
             Dim hashedPassword As String = hashString(m_password)
             userToken = New UsernameToken(m_username, hashedPassword)

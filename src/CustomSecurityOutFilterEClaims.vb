@@ -60,9 +60,9 @@ Class CustomSecurityOutFilterEClaims
         Dim token As UsernameToken = Nothing
         Dim bToken As BinarySecurityToken = Nothing
 
-        ' Any mode other than PWD_DIGEST and AUTH_TOKEN falls through to sending the password in
+        ' Any mode other than PASSWORD_HASH and AUTH_TOKEN falls through to sending the password in
         ' plain text.
-        If m_transmissionSecurityMode = Transmitter.TransmissionSecurityMode.PWD_DIGEST Then
+        If m_transmissionSecurityMode = Transmitter.TransmissionSecurityMode.PASSWORD_HASH Then
             m_logger.logInfo("(CustomSecurityOutFilterEClaims:SecureMessage) Adding hashed password.")
             ' This is Base64 of SHA-1 over the UTF-8 password. SHA-1 gives 20 bytes, so the result
             ' is always 28 characters. No nonce or timestamp goes into it.

@@ -251,7 +251,7 @@ Public Class Transmitter
         m_userName = userName
         m_password = password
         Try
-            Dim tmpCryptoHashProvider As New Security.Cryptography.SHA512Managed
+            Dim tmpCryptoHashProvider As New System.Security.Cryptography.SHA512Managed
             ' The base64 SHA-512 of the UTF-8 password, 88 characters for 64 bytes. It is used
             ' only to tell whether the cached token belongs to these credentials. If hashing
             ' throws, m_passwordHash keeps its previous value.

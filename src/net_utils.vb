@@ -8,7 +8,7 @@ Imports System.Reflection
 Imports System.Runtime.Serialization
 Imports Microsoft.Web.Services3
 Imports Microsoft.Web.Services3.Design
-Imports System.ComponentModel.ISupportInitialize
+Imports System.ComponentModel
 Imports System.Net
 Imports System.Diagnostics.Trace
 Imports System.IO.Compression
