@@ -42,7 +42,7 @@ Public Class Api
     Dim m_implQueuing As IQueuing = Nothing
 
     Dim API_DATA_PATH As String = "data"
-    Dim API_CONFIG_FILE As String = "config\eClaimsApi.cfg"
+    Dim API_CONFIG_FILE As String = "config/eClaimsApi.cfg"
 
     ' handles the retreival of error codes and messages
     Dim m_errHandler As New RxError
@@ -114,7 +114,7 @@ Public Class Api
         ' get the config file and path
         ' this file contains the name of the assemblies or COM for each component
         If (configFile Is Nothing) Or (configFile = "") Then
-            ' The default path is the API folder followed by config\eClaimsApi.cfg, joined by
+            ' The default path is the API folder followed by config/eClaimsApi.cfg, joined by
             ' plain concatenation.
             strCfgFile = RxUtils.getApiFolder() & API_CONFIG_FILE
         Else
@@ -221,14 +221,14 @@ Public Class Api
             Return m_errHandler.getLastErrorNum
         End If
 
-        ' The transmitter takes the message name as its interaction ID and is reset before the
-        ' messaging side starts the new request.
+        ' The transmitter is reset before the messaging side starts the new request, and then takes
+        ' the interaction ID that the messaging side found for the name.
         If Not (m_implTransmitter Is Nothing) Then
-            m_implTransmitter.setInteractionID(strMsgName)
             m_implTransmitter.prepareForNewRequest("empty")
         End If
         ' This relies on m_implMessaging being set whenever m_initialized is True.
-        Return m_implMessaging.createRequest(strMsgName)
+        createRequest = m_implMessaging.createRequest(strMsgName)
+        If Not (m_implTransmitter Is Nothing) Then m_implTransmitter.setInteractionID(m_implMessaging.getCurrentType())
 
     End Function
 
@@ -911,6 +911,13 @@ Public Class Api
         ' CType raises InvalidCastException if the current transmitter is not of class
         ' Transmitter; Nothing is returned as Nothing.
         Return CType(m_implTransmitter, Transmitter)
+    End Function
+
+    ''------------------------------------------------------------
+    ''SUMMARY: Gets the messaging object that builds and loads the messages
+    '----------------------------------------------------
+    Friend Function getMessagingImpl() As MessagingHL7
+        Return CType(m_implMessaging, MessagingHL7)
     End Function
 
     ''------------------------------------------------------------

@@ -638,6 +638,11 @@ ProcError:
         Return 0
     End Function
 
+    ' The document being built or read; createRequest and loadResponse reload this same object.
+    Friend Function getXmlDocument() As HL7Document
+        Return m_xmldoc
+    End Function
+
     Public Function getRequest() As String Implements IMessaging.getRequest
         Return m_xmldoc.OuterXml
     End Function

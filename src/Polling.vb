@@ -19,7 +19,7 @@ Public Class Polling : Implements IPolling
     ''' This is a relative path, so GetFullPath and MkDir resolve it against the process's current
     ''' directory.
     ''' </summary>
-    Private API_DEF_POLL_FOLDER As String = "data\polling\"
+    Private API_DEF_POLL_FOLDER As String = "data/polling/"
     Private API_DEF_POLL_FILE As String = "polling.txt"
     Private m_folder As String = Nothing
 
@@ -43,8 +43,8 @@ Public Class Polling : Implements IPolling
     Private gsApplID As String
     Private glistAttn As XmlNodeList      '// the attentionLine nodes that must be sent with every PollNext message
 
-    ' XML processed for any poll request
-    Private m_xmldoc As New XmlDocument()
+    ' XML processed for any poll request: the HL7 document that the Api's messaging builds and loads
+    Private m_xmldoc As HL7Document
 
     Public Const ClassId As String = "89646992-e712-4609-9f47-b5ef7f37d441"
     Public Const InterfaceId As String = "c349b418-6adc-421f-a27e-c898d084d0f1"
@@ -61,6 +61,7 @@ Public Class Polling : Implements IPolling
 
         ' enablePolling refuses to run until this flag is set, so init must come first.
         m_api = api
+        m_xmldoc = api.getMessagingImpl().getXmlDocument()
         m_initialized = True
 
         init = 0L
@@ -87,7 +88,7 @@ Public Class Polling : Implements IPolling
 
         ' The folder is built from a caller-supplied user name, so it is accepted only if it
         ' resolves inside the polling folder; a name such as "..\x" is rejected.
-        Dim sFolder As String = API_DEF_POLL_FOLDER & userName & "\"
+        Dim sFolder As String = API_DEF_POLL_FOLDER & userName & "/"
         If Not isInsidePollFolder(sFolder) Then
             enablePolling = m_api.setLastError(-48, "enablePolling: Failed to create user data folder: invalid user name.")
             Exit Function
@@ -165,6 +166,7 @@ Public Class Polling : Implements IPolling
         While (bMoreToSend)
 
             ltmp = m_api.send(norm_PollRequest)
+            If ltmp = 0 Then ltmp = m_api.loadResponse(m_api.getResponse())
 
             If ltmp <> 0 Then
                 poll = m_api.setLastError(-106, "poll: Communication/SOAP failure. | " & m_api.getLastError())
@@ -221,13 +223,13 @@ Public Class Polling : Implements IPolling
         ' success. For example, -103 becomes 103, while 0 stays 0 and negative codes mean nothing
         ' was saved.
         If bFileOpened Then
-            If "" <> m_api.getErrorHandler.getLastErrorNum() Then
+            If 0 <> m_api.getErrorHandler.getLastErrorNum() Then
                 m_api.getErrorHandler().setLastErrorDesc("poll: Some results were successfully saved. " & m_api.getErrorHandler.getLastErrorDesc)
             End If
             poll = -poll
-
-            FileClose(m_PollResultsFileNum)
         End If
+        ' Closes the results file also when the first reply said the server queue is empty.
+        FileClose(m_PollResultsFileNum)
 ' The normal path also falls through to this label; Err.Number is 0 there, so the return value is
 ' kept.
 errHandler:
@@ -354,7 +356,7 @@ errHandler:
             '//--------DEBUGGING---------------
             If m_api.getLogger.getLevel > 1 Then
                 ' When the log level is above 1, each PollNext overwrites this single debug copy.
-                m_xmldoc.Save(RxUtils.getApiFolder() & "data\LastMsg.xml")
+                m_xmldoc.Save(RxUtils.getApiFolder() & "data/LastMsg.xml")
             End If
         Else : buildPollNext = ""
         End If

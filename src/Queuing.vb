@@ -5,7 +5,7 @@ Imports System.IO
 Public Class Queuing
 	Implements IQueuing
 
-	Private API_DEF_QUEUE_FOLDER As String = "data\queue\"
+	Private API_DEF_QUEUE_FOLDER As String = "data/queue/"
 
 	Private m_api As Api
 	Private m_initialized As Boolean = False
@@ -59,7 +59,7 @@ Public Class Queuing
 		enableQueuing = 0
 		m_api.getErrorHandler.clearLastError()
 
-		m_folder = API_DEF_QUEUE_FOLDER & userName & "\"
+		m_folder = API_DEF_QUEUE_FOLDER & userName & "/"
 		Try
 			GetAttr(m_folder)
 			m_enabled = True
