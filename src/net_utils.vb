@@ -106,9 +106,9 @@ Friend Class HttpCompressorCreator
     End Function
 
     Public Function Create(ByVal uri As Uri) As WebRequest Implements IWebRequestCreate.Create
-        ' This calls the non-public (uri, proxy) constructor by reflection. Every request it makes
-        ' is a POST.
-        Dim request As HttpWebRequest = CType(Activator.CreateInstance(GetType(HttpWebRequest), BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.CreateInstance, Nothing, New Object() {uri, Nothing}, Nothing), HttpWebRequest)
+        ' The runtime's own HTTP request for the uri, which a registered prefix does not reach.
+        ' Every request it makes is a POST.
+        Dim request As HttpWebRequest = CType(WebRequest.CreateDefault(uri), HttpWebRequest)
         request.Method = "POST"
         If Not request Is Nothing Then
             ' The framework decompresses gzip and deflate itself. The Accept-Encoding value sent
