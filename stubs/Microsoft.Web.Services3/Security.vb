@@ -23,7 +23,7 @@ Namespace Microsoft.Web.Services3.Security
 
         ''' <summary>The element's wsu:Id, given one if it has none.</summary>
         Public Function WsuId(ByVal element As XmlElement) As String
-            If Not element.HasAttribute("Id", Wsu) Then element.SetAttribute("Id", Wsu, "Id-" & Guid.NewGuid().ToString())
+            If Not element.HasAttribute("Id", Wsu) Then element.SetAttributeNode(element.OwnerDocument.CreateAttribute("wsu", "Id", Wsu)).Value = "Id-" & Guid.NewGuid().ToString()
             Return element.GetAttribute("Id", Wsu)
         End Function
 
