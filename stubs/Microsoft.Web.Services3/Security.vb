@@ -194,7 +194,6 @@ Namespace Microsoft.Web.Services3.Security.Tokens
     End Class
 
     Public Enum PasswordOption
-        SendNone
         SendHashed
         SendPlainText
     End Enum
@@ -243,7 +242,7 @@ Namespace Microsoft.Web.Services3.Security.Tokens
             token.AppendChild(NewElement(doc, "wsse", "Username", Wsse, m_username))
             If m_option = PasswordOption.SendPlainText Then
                 token.AppendChild(NewElement(doc, "wsse", "Password", Wsse, m_password)).Attributes.Append(doc.CreateAttribute("Type")).Value = TokenProfile & "#PasswordText"
-            ElseIf m_option = PasswordOption.SendHashed Then
+            Else
                 Dim digest As Byte() = SHA1.Create().ComputeHash(Concat(m_nonce, Encoding.UTF8.GetBytes(m_created), Encoding.UTF8.GetBytes(m_password)))
                 token.AppendChild(NewElement(doc, "wsse", "Password", Wsse, Convert.ToBase64String(digest))).Attributes.Append(doc.CreateAttribute("Type")).Value = TokenProfile & "#PasswordDigest"
             End If

@@ -50,7 +50,6 @@ Namespace Microsoft.Web.Services3
 
     Public Enum SoapFilterResult
         [Continue]
-        Terminate
     End Enum
 
     Public MustInherit Class SoapFilter
