@@ -263,6 +263,8 @@ errHandler:
         If Not m_bInGetResponses Then
             m_bInGetResponses = True
             FileOpen(m_PollResultsFileNum, m_sPollResultsFile, OpenMode.Input)
+        ElseIf m_sCrtPollResultsFile = "" Then
+            GoTo errHandler  ' the list was read to its end and closed below; it stays there until the next poll
         End If
 
         If Not EOF(m_PollResultsFileNum) Then
@@ -271,6 +273,9 @@ errHandler:
         Else
             m_sCrtPollResultsFile = ""
             hasPollResponse = 0
+            ' The list is closed once read to its end, so a later poll, from this or another
+            ' Polling, can rewrite it.
+            FileClose(m_PollResultsFileNum)
         End If
 ' This also runs on the normal path, with Err.Number 0.
 errHandler:

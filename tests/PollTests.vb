@@ -13,7 +13,7 @@ Public Class PollTests
     End Function
 
     <Fact>
-    Sub PollReturnsOwedMessagesThenStops()
+    Sub PollReturnsOwedMessagesThenStopsAndPollsAgain()
         Using server As New EhrServer()
             Dim polling As eClaimsAPI.Polling = Nothing
             Dim api As eClaimsAPI.Api = Connect(server.Port, "bob", polling)
@@ -24,6 +24,12 @@ Public Class PollTests
             Assert.Contains("extension=""C-1""", polling.getPollResponse())
             Assert.Equal(1L, polling.hasPollResponse())
             Assert.Contains("extension=""C-2""", polling.getPollResponse())
+            Assert.Equal(0L, polling.hasPollResponse())
+            ' A later poll on the same Polling rewrites the results list and hands back only the new reply.
+            Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob", "C-3")))
+            Assert.Equal(0L, polling.poll(BuildPollRequest(api, "bob")))
+            Assert.Equal(1L, polling.hasPollResponse())
+            Assert.Contains("extension=""C-3""", polling.getPollResponse())
             Assert.Equal(0L, polling.hasPollResponse())
         End Using
     End Sub
