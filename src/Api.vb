@@ -102,6 +102,8 @@ Public Class Api
         Dim node As XmlNode
         Dim strCfgFile As String = Nothing
 
+        ' An earlier failed call leaves its number in Err; the result below must not take it.
+        Err.Clear()
         If (territory Is Nothing) Or (territory = "") Then _
             Return setLastError(-61, "init: " & -61)
         If (domain Is Nothing) Or (domain = "") Then _
@@ -617,7 +619,7 @@ Public Class Api
             If Not m_implLogger Is Nothing Then
                 m_implLogger.logInfo("API failed to initialize")
             End If
-            Return m_errHandler.getLastErrorNum
+            Return False
         End If
 
         Return m_implMessaging.hasNextValue(strVarName)
@@ -658,7 +660,7 @@ Public Class Api
             If Not m_implLogger Is Nothing Then
                 m_implLogger.logInfo("API failed to initialize")
             End If
-            Return m_errHandler.getLastErrorNum
+            Return False
         End If
 
         Return m_implMessaging.hasNextSection(strSectionName)
@@ -678,7 +680,7 @@ Public Class Api
             If Not m_implLogger Is Nothing Then
                 m_implLogger.logInfo("API failed to initialize")
             End If
-            Return m_errHandler.getLastErrorNum
+            Return False
         End If
 
         Return m_implMessaging.hasRecursiveSection(strSectionName)
@@ -836,7 +838,7 @@ Public Class Api
     Function disableQueuing() As Long Implements IApi.disableQueuing
 
         If Not (m_implQueuing Is Nothing) Then
-            Return m_implQueuing.discardQueue()
+            Return m_implQueuing.disableQueuing()
         End If
         Return setLastError(-35, "Failed to instantiate the queuing COM object.")
     End Function
@@ -847,14 +849,14 @@ Public Class Api
     Function setLanguage(lang As String) As Long Implements IApi.setLanguage
 
         If (lang Is Nothing) Or (lang = "") Then
-            m_implLogger.logError("setLanguage: Argument cannot be empty.")
+            If Not m_implLogger Is Nothing Then m_implLogger.logError("setLanguage: Argument cannot be empty.")
             ' Empty input keeps the current language, which starts as "en".
             lang = m_lang
         End If
         ' An invalid value is logged and leaves the current language unchanged. The result is 0
         ' either way, so callers can see a rejection only in the log.
         If (lang <> "en") And (lang <> "fr") Then
-            m_implLogger.logError("setLanguage:Language must be either [en] or [fr].")
+            If Not m_implLogger Is Nothing Then m_implLogger.logError("setLanguage:Language must be either [en] or [fr].")
         Else
             m_lang = lang
         End If

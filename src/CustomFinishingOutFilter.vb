@@ -177,7 +177,10 @@ Friend Class CustomFinishingOutFilter
                 Else
                     objWSAReplyToAddress.InnerText = strNamespaceWSA
                 End If
+                ' Clearing the text also drops the Address, which is then put back as the only
+                ' child.
                 objWSAReplyTo.InnerText = Nothing
+                objWSAReplyTo.AppendChild(objWSAReplyToAddress)
             Else
                 ' ReplyToAddress does not exists, create and reset the value if necessary
                 objWSAReplyToAddress = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI.ToString())

@@ -82,7 +82,8 @@ Friend Class HL7Document
                 Dim intDot As Integer = InStr(arrPathsBuff(i), ".")
                 Dim intAsterisk As Integer = InStr(arrPathsBuff(i), "*")
 
-                If intColon = 0 And (Not intAt = 1) And (Not intDot = 1) And (Not intAsterisk = 1) Then
+                ' A node test such as text() or node() takes no prefix.
+                If intColon = 0 And (Not intAt = 1) And (Not intDot = 1) And (Not intAsterisk = 1) And Not arrPathsBuff(i).EndsWith("()") Then
                     arrPathsBuff(i) = "hl7:" & arrPathsBuff(i)
                 End If
             End If

@@ -109,9 +109,11 @@ Public Class MessagingHL7
         End If
 
         Dim nodeTerritory As XmlNode = xmlApiCfg.SelectSingleNode("//CONFIG/TERRITORY[@NAME='" & territory & "']")
+        If nodeTerritory Is Nothing Then Return m_api.setLastError(-3, "Initialize: Failed to find territory " & territory & " in " & strApiCfgFile)
         Dim strTerritoryFolder As String = RxUtils.getApiFolder() & nodeTerritory.SelectSingleNode("@CONFIG").Value
 
         Dim nodeDomain As XmlNode = nodeTerritory.SelectSingleNode("DOMAIN[@NAME='" & domain & "']")
+        If nodeDomain Is Nothing Then Return m_api.setLastError(-4, "Initialize: Failed to find domain " & domain & " in " & strApiCfgFile)
         strDomainCfgFile = RxUtils.getApiFolder() & nodeDomain.SelectSingleNode("@CONFIG").Value
         ' Keeps the folder of the domain file, with its trailing separator, for resolving template
         ' and mapping names; both separator kinds count. Example: "cfg\dom\domain.xml" has "\" at
@@ -179,6 +181,8 @@ Public Class MessagingHL7
 
         ' initialize current section with doc element but node will not be considered
         m_crtSectionInDoc = New RxSection("", m_xmldoc.DocumentElement, "")
+        ' Sections the last request left open belong to its document.
+        m_sectionsInDoc.Clear()
 
         Return 0
     End Function
@@ -381,6 +385,8 @@ Public Class MessagingHL7
         Catch e As System.Exception
             Err.Number = -20
             Err.Description = "addSectioNode: Failed to find in the template a section named: " & strSectionName
+            ' Err is cleared when the Catch ends, so the error is recorded here.
+            Return m_api.setLastError(Err.Number, "addSectionNode: " & Err.Description)
         End Try
 
         ' Reached with Err.Number 0 on success, since Err was cleared at the start.
@@ -432,6 +438,8 @@ Public Class MessagingHL7
         Catch e As System.Exception
             Err.Number = -20
             Err.Description = "addSectionXml: Failed to find in the template a section named: " & strSectionName
+            ' Err is cleared when the Catch ends, so the error is recorded here.
+            Return m_api.setLastError(Err.Number, "addSectionXml: " & Err.Description)
         End Try
 
         Return m_api.setLastError(Err.Number, "addSectionXml: " & Err.Description)
@@ -510,7 +518,7 @@ Public Class MessagingHL7
                         nodeAttrWithValue = nodeWithValue
                         nodeAttrWithValue.OwnerElement.RemoveAttribute(nodeAttrWithValue.LocalName)
                     Else
-                        nodeWithValue.Value = encStrNewValue
+                        nodeWithValue.Value = strNewValue
                     End If
                 Else
                     ' InnerXml parses markup, so the encoded value keeps characters such as "<" as
@@ -526,10 +534,10 @@ Public Class MessagingHL7
                             nodeAttrWithValue = nodeWithValue
                             nodeAttrWithValue.OwnerElement.RemoveAttribute(nodeAttrWithValue.LocalName)
                         Else
-                            nodeWithValue.Value = nodeWithValue.Value & encStrNewValue
+                            nodeWithValue.Value = nodeWithValue.Value & strNewValue
                         End If
                     Else
-                        nodeWithValue.InnerText = strCrtValInDoc & encStrNewValue
+                        nodeWithValue.InnerText = strCrtValInDoc & strNewValue
                     End If
                     bIsWritten = True
                 End If
@@ -571,14 +579,13 @@ Public Class MessagingHL7
             nodeList = m_xmldoc.SelectNodes(strXpathOfValue)
         End If
 
-        Dim encStrVarValue As String = HttpUtility.HtmlEncode(strVarValue)
         Dim i As Integer
-        ' Every match gets the value, unlike setValue, which writes one.
+        ' Every match gets the value, unlike setValue, which writes one. InnerText escapes it.
         For i = 0 To nodeList.Count - 1
             If (bAppend) Then
-                nodeList.Item(i).InnerText = nodeList.Item(i).InnerText & encStrVarValue
+                nodeList.Item(i).InnerText = nodeList.Item(i).InnerText & strVarValue
             Else
-                nodeList.Item(i).InnerText = encStrVarValue
+                nodeList.Item(i).InnerText = strVarValue
             End If
         Next
 
@@ -654,6 +661,8 @@ ProcError:
         ' Read-loop state and interaction id are reset before any check, so a failed load leaves
         ' no loop from an earlier response.
         m_nIndexOfCrtSection = -1
+        m_crtNodeInCrtSection = Nothing
+        m_crtValue = ""
         m_crtPhase = PHASE_RESPONSE
         m_strInteractionId = Nothing
 
@@ -677,6 +686,7 @@ ProcError:
         If m_api.getTramsmitterImpl().getIsEmptySoapHeader() Then
 
             xmlel = m_xmldoc.SelectSingleNode("//*/interactionId")
+            If xmlel Is Nothing Then Return m_api.setLastError(-22, "loadResponse: Failed to find interactionId in the given response message.")
             m_strInteractionId = xmlel.GetAttribute("extension")
         Else
             xmlel = m_xmldoc.SelectSingleNode("/*")
@@ -700,7 +710,7 @@ ProcError:
         End If
         m_api.getLogger().logInfo("loadResponse: interactionId=" & m_strInteractionId)
 
-        Dim strTemplateCfgFile As String = nodeMessage.SelectSingleNode("MAPPING").InnerText
+        Dim strTemplateCfgFile As String = nodeMessage.SelectSingleNode("MAPPING").InnerText.Trim()
         Try
             m_xmlMap.Load(m_strDomainPath & strTemplateCfgFile)
             ' Name lookups for reading start again at the map root.
@@ -1183,6 +1193,8 @@ ProcError:
             Dim attrXpath As XmlAttribute = nodeTarget.GetAttributeNode("XPATH")
             If attrXpath Is Nothing Then
                 m_api.getLogger().logWarning("validateRequest: Failed to find attribute XPATH for section/value " & nodeTarget.Name)
+                i = i + 1
+                Continue Do
             End If
             Dim strXpathOfValue As String
             strXpathOfValue = attrXpath.Value

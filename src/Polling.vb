@@ -230,12 +230,14 @@ Public Class Polling : Implements IPolling
         End If
         ' Closes the results file also when the first reply said the server queue is empty.
         FileClose(m_PollResultsFileNum)
+        ' The errors set above also set Err, so it is cleared for the return value to be kept.
+        Err.Clear()
 ' The normal path also falls through to this label; Err.Number is 0 there, so the return value is
-' kept.
+' kept. A runtime error has a positive number, which is returned negated as an error.
 errHandler:
         If Err.Number <> 0 Then
-            m_api.setLastError(Err.Number, Err.Description)
-            poll = Err.Number
+            m_api.setLastError(-Math.Abs(Err.Number), Err.Description)
+            poll = -Math.Abs(Err.Number)
         End If
     End Function
 
@@ -446,35 +448,35 @@ errHandler:
     ' After calling send the initial polling request, there should be states attentionLine messages in
     '  the API instance XML. Save those to store for subsequent PollNext requests.
     '
-    ' Errors: rerturns API error
+    ' Errors: rerturns API error, or -101 for a value that is empty
     Private Function savePollingValues() As Long
 
         '// Get values that are required for subsequent PollNext request
         gsCreateTM = m_api.getValue("CREATE_TM")
         ' Each value is required in turn, and the first empty or failed one stops the extraction.
         If "" = gsCreateTM Or 0 <> m_api.getErrorHandler.getLastErrorNum Then
-            savePollingValues = CLng(m_api.getErrorHandler.getLastErrorNum)
+            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), -101)
             Exit Function
 
         End If
 
         gsProviderID = m_api.getValue("PRVSEND_APPL_ID")
         If "" = gsProviderID Or 0 <> m_api.getErrorHandler.getLastErrorNum Then
-            savePollingValues = CLng(m_api.getErrorHandler.getLastErrorNum)
+            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), -101)
             Exit Function
 
         End If
 
         gsPollMsgID = m_api.getValue("MSG_ID")
         If "" = gsPollMsgID Or 0 <> m_api.getErrorHandler.getLastErrorNum Then
-            savePollingValues = CLng(m_api.getErrorHandler.getLastErrorNum)
+            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), -101)
             Exit Function
 
         End If
 
         gsApplID = m_api.getValue("SEND_APPL_ID")
         If "" = gsApplID Or 0 <> m_api.getErrorHandler.getLastErrorNum Then
-            savePollingValues = CLng(m_api.getErrorHandler.getLastErrorNum)
+            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), -101)
             Exit Function
         End If
 
@@ -526,13 +528,13 @@ errHandler:
     '// Save the polling results in a file that will be delivered to the client upon request
     Private Function savePollResults() As Boolean
         savePollResults = False
-        '// Store the response as a XML file in the pre-defined folder.  Use the temp file
+        '// Store the response as a XML file in the pre-defined folder.  Use a unique file
         '// name for it.
         Try
             Dim tempFile As String
-            ' GetTempFileName is used only to get a unique name; the response is saved under the
-            ' user folder with that name.
-            tempFile = m_folder & System.IO.Path.GetFileName(System.IO.Path.GetTempFileName())
+            ' A new GUID gives a unique name; the response is saved under the user folder with
+            ' that name.
+            tempFile = m_folder & Guid.NewGuid().ToString("N") & ".tmp"
 
             m_xmldoc.Save(tempFile)
             ' The list holds one path per line, and hasPollResponse hands them back in this order.

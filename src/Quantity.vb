@@ -51,8 +51,7 @@ Public Class Quantity
 		If (strType <> IVL_PQ) And (strType <> URG_PQ) Then
 			Err.Number = -30
 			Err.Description = "Quantity::setNameAndType - Unknown type used for quantity."
-		End If
-		If (m_type <> "") Then
+		ElseIf (m_type <> "") Then
 			Err.Number = -32
 			Err.Description = "Quantity type was already set."
 		Else
@@ -79,7 +78,8 @@ Public Class Quantity
 			setBasic = xmlDoc.ImportNode(xmlDoc.FirstChild.FirstChild, True)
 		Catch e As Exception
 		End Try
-		setBasic = Err
+		' The node on success, else the error.
+		If setBasic Is Nothing Then setBasic = Err
 	End Function
 
 	Public Function setLow(ByVal value As String, ByVal unit As String)

@@ -86,7 +86,7 @@ Public Class Queuing
 		Dim strFullPath As String
 		Try
 			strEncMsg = RxCrypto.EncryptString(msg, Me.sKey)
-			strTempFile = Path.GetFileName(Path.GetTempFileName)
+			strTempFile = Guid.NewGuid().ToString("N") & ".tmp"
 			strTempFile = strTempFile.Replace(".", "@" & Me.getTTL(ttlType) & ".")
 			strFullPath = m_folder & strTempFile
 			Dim iLogicFile As Integer = FreeFile()
@@ -101,8 +101,8 @@ Public Class Queuing
 	Function pull() As String Implements IQueuing.pull
 		m_api.getLogger().logInfo("pull")
 		If Not m_enabled Then
-			pull = m_api.setLastError(-44, "pull: Queuing was no enabled.")
-			Return pull
+			m_api.setLastError(-44, "pull: Queuing was no enabled.")
+			Return Nothing
 		End If
 		Dim oneMsg As String = Nothing
 
@@ -126,20 +126,22 @@ Public Class Queuing
 					Continue For
 				End If
 
+				Dim iLogicFile As Integer = FreeFile()
 				Try
-					Dim iLogicFile As Integer = FreeFile()
 					FileOpen(iLogicFile, sFullPath, OpenMode.Input)
 					oneMsg = RxCrypto.DecryptString(InputString(iLogicFile, LOF(iLogicFile)), sKey)
 					FileClose(iLogicFile)
 					m_api.getLogger.logDebug("pull: deleting file " & sFullPath)
 					Kill(sFullPath)
 				Catch er As Exception
+					FileClose(iLogicFile)
 					m_api.setLastError(-49, "pull: Failed to read queued message: error=" & er.Message)
 				End Try
 				If oneMsg.StartsWith("<") Then
 					Exit For
 				Else
 					m_api.getLogger.logDebug("pull: after decryption, the message is not XML: " & sFullPath)
+					oneMsg = Nothing
 				End If
 			Catch e As Exception
 				m_api.setLastError(-49, "pull: Failed to read queued message: error=" & e.Message)
@@ -156,11 +158,21 @@ Public Class Queuing
 			Return discardQueue
 		End If
 		Dim dir As New DirectoryInfo(m_folder)
+		Err.Clear()
 		dir.Delete(True)
+		' The queue goes on, empty.
+		dir.Create()
 		discardQueue = 0
 		If Err.Number <> 0 Then
 			discardQueue = m_api.setLastError(Err.Number, Err.Description)
 		End If
+	End Function
+
+	Function disableQueuing() As Long Implements IQueuing.disableQueuing
+		m_api.getLogger().logInfo("disableQueuing")
+		' The queued messages stay for the next enableQueuing.
+		m_enabled = False
+		disableQueuing = 0
 	End Function
 
 	Private Function getTTL(ByVal strType As String) As String

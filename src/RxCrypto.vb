@@ -56,7 +56,7 @@ Friend Class RxCrypto
 
 		Dim bytesIn() As Byte
 
-		bytesIn = Encoding.ASCII.GetBytes(content)
+		bytesIn = Encoding.UTF8.GetBytes(content)
 
 		cryptStream.Write(bytesIn, 0, bytesIn.Length)
 
@@ -80,6 +80,7 @@ Friend Class RxCrypto
 		Dim bytesIn(fileStreamIn.Length - 1) As Byte
 
 		fileStreamIn.Read(bytesIn, 0, bytesIn.Length)
+		fileStreamIn.Close()
 
 		cryptStream.Write(bytesIn, 0, bytesIn.Length)
 
@@ -118,6 +119,7 @@ Friend Class RxCrypto
 		sr.Write((New StreamReader(cryptStream)).ReadToEnd())
 		sr.Flush()
 		sr.Close()
+		cryptStream.Close()
 	End Function
 
 

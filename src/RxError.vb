@@ -348,5 +348,6 @@ Public Class RxError
         m_errors.Add(ERR_REMOVE_NODEID, DSC_REMOVE_NODEID)
         m_errors.Add(ERR_SECTION_PATH, DSC_SECTION_PATH)
         m_errors.Add(ERR_XML_FRAGMENT, DSC_XML_FRAGMENT)
+        m_errors.Add(ERR_FILE_NOTFOUND, DSC_FILE_NOTFOUND)
     End Sub
 End Class

@@ -130,7 +130,8 @@ Public Class Transmitter
     Private m_interactionID As String = Nothing
 
     ''' <summary>
-    ''' Set only through soapResponseReceived, and Nothing until then.
+    ''' Set only through soapResponseReceived. send clears it before each attempt, so after a
+    ''' fault it is Nothing unless that attempt's reply reached the trace filter.
     ''' </summary>
     Private m_soapResponse As SoapEnvelope
 
@@ -181,6 +182,7 @@ Public Class Transmitter
         ' Find the territory specific configuration file 
         ' Open the Territory specific configuration file for the selected territory
         nodeTerritoryConfig = apiConfigDoc.SelectSingleNode("//CONFIG/TERRITORY[@NAME='" & territory & "']")
+        If nodeTerritoryConfig Is Nothing Then Return m_api.setLastError(-3, "Initialize Transmitter: Failed to find territory " & territory & " in " & strApiCfgFile)
         ' Strip the API foler, then concatenate the territory config file folder
         strTerritoryConfigFile = RxUtils.getApiFolder & nodeTerritoryConfig.SelectSingleNode("@CONFIG").Value
         Try
@@ -194,6 +196,7 @@ Public Class Transmitter
         ' Find the domain specific configuration file 
         ' Open the Domain specific configuration file for the selected domain
         nodeDomainConfig = nodeTerritoryConfig.SelectSingleNode("DOMAIN[@NAME='" & domain & "']")
+        If nodeDomainConfig Is Nothing Then Return m_api.setLastError(-4, "Initialize Transmitter: Failed to find domain " & domain & " in " & strApiCfgFile)
         ' Strip the API foler, then concatenate the territory config file folder
         strDomainConfigFile = RxUtils.getApiFolder & nodeDomainConfig.SelectSingleNode("@CONFIG").Value
         Try
@@ -343,10 +346,10 @@ Public Class Transmitter
         ' Read the VAN specific configuration
         Dim serverDoc As XmlNode
         serverDoc = m_territoryCfgDoc.SelectSingleNode("//TERRITORY/SERVER[@NAME='" & strServerName & "']")
-        ' If no SERVER has this NAME, serverDoc is Nothing and the lookup below throws, which is
-        ' reported as -18.
+        ' If no SERVER has this NAME, or it has no URL, the lookup below throws, which is reported
+        ' as -18.
         Try
-            m_serverUrl = serverDoc.SelectSingleNode("//URL").InnerText
+            m_serverUrl = serverDoc.SelectSingleNode("URL").InnerText
         Catch ex As Exception
             Return m_api.setLastError(-18, "setServer: Failed to find in territory.cfg definition of the server named " & strServerName)
         End Try
@@ -441,6 +444,7 @@ Public Class Transmitter
                     ' unknown location, which are therefore never retried. Only a SoapException
                     ' that passes IsReasonToRetry, or an invalid auth-token, lets the loop
                     ' continue.
+                    m_soapResponse = Nothing
                     Return SendOnce(strMsg, lTranSecMode) 'return what's returned by the api
                 Catch ex As SoapException
                     ' A token rejected with InvalidSecurity is dropped from memory and from the
@@ -461,8 +465,9 @@ Public Class Transmitter
                         Exit For
                     End If
 
-                    ' m_soapResponse is the envelope last handed to soapResponseReceived. It is
-                    ' not the return value of SendOnce, because SendOnce threw before returning.
+                    ' m_soapResponse is the envelope this attempt handed to soapResponseReceived,
+                    ' or Nothing if none came back. It is not the return value of SendOnce,
+                    ' because SendOnce threw before returning.
                     If TransmissionSecurityMode.CREDENTIALS = lTranSecMode Then
                         ' If the error message does not indicate invalid security, we are in one of 2 situations at this point:
                         If ex.Code.Name.Equals("FailedAuthentication") Then
@@ -474,7 +479,7 @@ Public Class Transmitter
                             saveAuthTokenDetails()
                         Else
                             ' 2. Response contained an Auth-Token; save it so we don't have to log in again:
-                            If m_soapResponse.Header IsNot Nothing Then
+                            If m_soapResponse IsNot Nothing AndAlso m_soapResponse.Header IsNot Nothing Then
                                 m_authToken = ExtractAuthToken(m_soapResponse.Header)
                                 m_authTokenUsername = m_userName
                                 m_authTokenPasswordHash = m_passwordHash
@@ -540,7 +545,8 @@ Public Class Transmitter
             Next
         Loop While bRetryWithCredentials
 
-        Return 0
+        ' Every attempt ended in a retryable fault.
+        Return m_api.setLastError(-17, "send: no reply after " & m_nRetries & " tries")
     End Function
 
     '-------------------------------------------------------------------------------
@@ -639,7 +645,7 @@ Public Class Transmitter
         End If
 
         Try
-            ' Looked up relative to this SERVER element, unlike the URL lookup in setServer.
+            ' Looked up relative to this SERVER element, like the URL lookup in setServer.
             m_strLocation = serviceLoc.SelectSingleNode("LOCATION").InnerText.Trim
         Catch ex As Exception
             Return m_api.setLastError(-10, "ReadGlobalLocationAndOperation: Failed to find LOCATION for  " & serverName)
@@ -1143,15 +1149,16 @@ Public Class Transmitter
     Private Function loadAuthTokenDetails() As Boolean
         Try
             If My.Computer.FileSystem.FileExists(System.IO.Path.GetTempPath() + AUTHTOKENDETAILS_FILENAME) Then
-                Dim authTokenDetailsStream As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(System.IO.Path.GetTempPath() + AUTHTOKENDETAILS_FILENAME, System.Text.Encoding.UTF8)
-                Dim aesPasswordKey As String = RxCrypto.GenerateKey(AUTHTOKENDETAILS_ENCRYPTION_PASSWORD)
-                ' Lines are read in the order saveAuthTokenDetails writes them: user name,
-                ' password hash, token. If decryption fails part-way, the earlier fields stay set
-                ' and the later ones keep their old values. send uses a token only when all three
-                ' are non-Nothing.
-                m_authTokenUsername = RxCrypto.DecryptString(authTokenDetailsStream.ReadLine(), aesPasswordKey)
-                m_authTokenPasswordHash = RxCrypto.DecryptString(authTokenDetailsStream.ReadLine(), aesPasswordKey)
-                m_authToken = RxCrypto.DecryptString(authTokenDetailsStream.ReadLine(), aesPasswordKey)
+                Using authTokenDetailsStream As System.IO.StreamReader = My.Computer.FileSystem.OpenTextFileReader(System.IO.Path.GetTempPath() + AUTHTOKENDETAILS_FILENAME, System.Text.Encoding.UTF8)
+                    Dim aesPasswordKey As String = RxCrypto.GenerateKey(AUTHTOKENDETAILS_ENCRYPTION_PASSWORD)
+                    ' Lines are read in the order saveAuthTokenDetails writes them: user name,
+                    ' password hash, token. If decryption fails part-way, the earlier fields stay set
+                    ' and the later ones keep their old values. send uses a token only when all three
+                    ' are non-Nothing.
+                    m_authTokenUsername = RxCrypto.DecryptString(authTokenDetailsStream.ReadLine(), aesPasswordKey)
+                    m_authTokenPasswordHash = RxCrypto.DecryptString(authTokenDetailsStream.ReadLine(), aesPasswordKey)
+                    m_authToken = RxCrypto.DecryptString(authTokenDetailsStream.ReadLine(), aesPasswordKey)
+                End Using
             End If
             Return True
         Catch ex As Exception

@@ -73,6 +73,7 @@ Public Interface IQueuing
     Function put(ByVal msg As String, ByVal ttlType As String) As Long
     Function pull() As String
     Function discardQueue() As Long
+    Function disableQueuing() As Long
 End Interface
 
 Public Interface ITransmitter
@@ -157,9 +158,6 @@ Interface IApi
     Function enableCompression() As Long
     Function disableCompression() As Long
     Function enableQueuing(ByVal userName As String, ByVal pswd As String, ByVal role As String) As Long
-    ''' <summary>
-    ''' IQueuing declares no counterpart to disableQueuing.
-    ''' </summary>
     Function disableQueuing() As Long
     Function put(ByVal msg As String, ByVal ttlType As String) As Long
     Function pull() As String

@@ -57,13 +57,14 @@ Friend Class HttpCompressor
 
     Public Overrides Function GetRequestStream() As System.IO.Stream
 
-        ' This returns Nothing when the base call throws, and only the message goes to the
-        ' console, so callers must check for Nothing.
+        ' When the base call throws, the message goes to the console and the exception on to
+        ' the caller.
         Dim myStream As Stream = Nothing
         Try
             myStream = MyBase.GetRequestStream()
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            Throw
         End Try
         Return myStream
     End Function

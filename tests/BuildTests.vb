@@ -8,6 +8,9 @@ Public Class BuildTests
         Dim api As eClaimsAPI.Api = NewApi(NewBase())
         Assert.Equal(0L, api.createRequest("FICR_IN600102"))
         api.setValue("MESSAGE_ID", "m-1")
+        api.setValue("SENDER_ADDRESS", "http://127.0.0.1/clinic?a=1&b=2")
+        api.setValue("SENDER_ADDRESS", "&c=3", True)
+        api.setAllValues("RECEIVER_ADDRESS", "http://127.0.0.1/ehr?a=1&b=2")
         api.addSection("CLAIM")
         api.setValue("CLAIM_ID", "C-1")
         api.setValue("SERVICE_FROM", "20261201")
@@ -45,6 +48,8 @@ Public Class BuildTests
         Assert.Equal("<statusCode code=""active"" xmlns=""urn:hl7-org:v3"" />", claims(1).SelectSingleNode("h:statusCode", ns).OuterXml)
         Assert.Equal("routine", doc.SelectSingleNode("//reasonOf/note/@value").Value)
         Assert.Equal("20261214", doc.SelectSingleNode("//effectiveTime/@value").Value)
+        Assert.Equal("http://127.0.0.1/clinic?a=1&b=2&c=3", doc.SelectSingleNode("/h:FICR_IN600102/h:sender/h:telecom/@value", ns).Value)
+        Assert.Equal("http://127.0.0.1/ehr?a=1&b=2", doc.SelectSingleNode("/h:FICR_IN600102/h:receiver/h:telecom/@value", ns).Value)
     End Sub
 
     <Fact>
@@ -61,6 +66,16 @@ Public Class BuildTests
         Assert.Equal(-63L, api.addSection("ITEM"))
         Assert.Equal(0L, api.addSection("CLAIM"))
         Assert.Equal(-64L, api.endSection("ITEM"))
+        ' A new request forgets the section the last one left open.
+        Assert.Equal(0L, api.createRequest("ClaimRequest"))
+        For i As Integer = 1 To 2
+            Assert.Equal(0L, api.addSection("CLAIM"))
+            Assert.Equal(0L, api.endSection("CLAIM"))
+        Next
+        ' Once finalized, the unused template sections are gone, and nothing more goes into them.
+        api.finalizeRequest()
+        Assert.Equal(-20L, api.addSectionXml("REASON", "<reasonOf/>"))
+        Assert.Equal(-20L, api.addSectionNode("EFFECTIVE_TIME", New eClaimsAPI.Timing().createTimestamp("20261214")))
     End Sub
 
 End Class

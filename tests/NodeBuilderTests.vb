@@ -21,6 +21,7 @@ Public Class NodeBuilderTests
         quantity.setHigh("5", "mg")
         Assert.Equal("<doseQuantity xsi:type=""IVL_PQ"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">" &
                      "<low value=""1"" unit=""mg"" /><high value=""5"" unit=""mg"" /></doseQuantity>", quantity.getNode().OuterXml)
+        Assert.Equal("<doseQuantity value=""5"" unit=""mg"" />", CType(quantity.setBasic("doseQuantity", "5", "mg"), Xml.XmlNode).OuterXml)
     End Sub
 
 End Class

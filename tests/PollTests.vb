@@ -19,7 +19,9 @@ Public Class PollTests
             Dim api As eClaimsAPI.Api = Connect(server.Port, "bob", polling)
             Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob", "C-1")))
             Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob", "C-2")))
+            Dim tempFiles As Integer = IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Length
             Assert.Equal(0L, polling.poll(BuildPollRequest(api, "bob")))
+            Assert.Equal(tempFiles, IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Length)
             Assert.Equal(1L, polling.hasPollResponse())
             Assert.Contains("extension=""C-1""", polling.getPollResponse())
             Assert.Equal(1L, polling.hasPollResponse())
@@ -41,6 +43,10 @@ Public Class PollTests
             Dim api As eClaimsAPI.Api = Connect(server.Port, "alice", polling)
             Assert.Equal(0L, polling.poll(BuildPollRequest(api, "alice")))
             Assert.Equal(0L, polling.hasPollResponse())
+            ' A request missing its creation time, or with an id that is not a number, is refused.
+            Assert.Equal(-101L, polling.poll(BuildPollRequest(api, "alice", createTime:="")))
+            Assert.Contains("Failed to save fields", api.getLastError())
+            Assert.Equal(-13L, polling.poll(BuildPollRequest(api, "alice", msgId:="first")))
         End Using
     End Sub
 

@@ -5,14 +5,24 @@ Public Class QueueTests
     <Fact>
     Sub PutsArePulledOldestFirst()
         Dim api As eClaimsAPI.Api = NewApi(NewBase())
-        Assert.Equal(0L, api.enableQueuing("q" & Guid.NewGuid().ToString("N"), "secret", ""))
+        Dim user As String = "q" & Guid.NewGuid().ToString("N")
+        Assert.Equal(0L, api.enableQueuing(user, "secret", ""))
+        Dim tempFiles As Integer = IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Length
         Assert.Equal(0L, api.put("<first/>", "PUT"))
         Threading.Thread.Sleep(1100)
         Assert.Equal(0L, api.put("<second/>", "GET"))
+        Assert.Equal(tempFiles, IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Length)
+        ' Disabled, the queue takes nothing but keeps what it holds.
+        Assert.Equal(0L, api.disableQueuing())
+        Assert.Equal(-44L, api.put("<late/>", "PUT"))
+        Assert.Equal(0L, api.enableQueuing(user, "secret", ""))
         Assert.Equal("<first/>", api.pull())
         Assert.Equal("<second/>", api.pull())
         Assert.Null(api.pull())
         Assert.Equal(0L, api.discardQueue())
+        ' A discarded queue is empty and still in use.
+        Assert.Equal(0L, api.put("<third/>", "PUT"))
+        Assert.Equal("<third/>", api.pull())
     End Sub
 
     <Fact>

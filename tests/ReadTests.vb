@@ -10,7 +10,11 @@ Public Class ReadTests
 
     <Fact>
     Sub ReplyIsWalkedBySectionsAndValues()
-        Dim api As eClaimsAPI.Api = NewApi(NewBase())
+        Dim base As String = NewBase()
+        Dim domain As String = IO.Path.Combine(base, "config", "claims", "domain.xml")
+        ' A domain file with the mapping name on a line of its own
+        IO.File.WriteAllText(domain, IO.File.ReadAllText(domain).Replace("<MAPPING>claim_result_map.xml", "<MAPPING>" & vbLf & "  claim_result_map.xml" & vbLf))
+        Dim api As eClaimsAPI.Api = NewApi(base)
         Assert.Equal(0L, api.loadResponse(Reply))
         Assert.Equal("FICR_IN610102", api.getCurrentType())
         Assert.Equal("7", api.getValue("MSG_ID"))
@@ -34,6 +38,10 @@ Public Class ReadTests
             seen.Add(api.getNextValue("CLAIM_ID"))
         End While
         Assert.Equal({"A", "B", "C", "C-1", "C-2"}, seen)
+        ' A new reply drops the section loop left open on the last one.
+        Assert.True(api.hasNextSection("CLAIM"))
+        Assert.Equal(0L, api.loadResponse(Reply.Replace("C-1", "C-9")))
+        Assert.Equal("C-9", api.getValue("CLAIM_ID"))
     End Sub
 
     <Fact>
@@ -41,6 +49,9 @@ Public Class ReadTests
         Dim api As eClaimsAPI.Api = NewApi(NewBase())
         Assert.Equal(-7L, api.loadResponse("<not xml"))
         Assert.Equal(-9L, api.loadResponse("<Unknown ITSVersion='XML_1.0'><x/></Unknown>"))
+        ' The empty-header form reads the type from an interactionId element.
+        api.setServer("EHR_USIP3")
+        Assert.Equal(-22L, api.loadResponse("<Unknown ITSVersion='XML_1.0'><x/></Unknown>"))
     End Sub
 
 End Class

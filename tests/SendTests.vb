@@ -75,11 +75,13 @@ Public Class SendTests
 
     <Fact>
     Sub RetryableFaultIsRetriedThenAnswered()
-        Using server As New EhrServer("--busy 2")
+        Using server As New EhrServer("--busy 5")
             Dim base As String = NewBase(server.Port)
             Dim api As eClaimsAPI.Api = Connect(NewApi(base))
-            Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob", "C-1")))
-            Assert.Contains("C-1", api.getResponse())
+            Assert.Equal(-17L, api.send(BuildClaimRequest(api, "bob", "C-1")))
+            Assert.Contains("3 tries", api.getLastError())
+            Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob", "C-2")))
+            Assert.Contains("C-2", api.getResponse())
             Assert.Contains("try #3", ReadLog(Path.Combine(base, "eClaimsApi.log")))
         End Using
     End Sub
@@ -88,6 +90,9 @@ Public Class SendTests
     Sub McciFaultDetailIsTakenAsResponse()
         Using server As New EhrServer()
             Dim api As eClaimsAPI.Api = Connect(NewApi(NewBase(server.Port)))
+            ' A message of no known type goes with no policy; its fault is the response too.
+            Assert.Equal(0L, api.send("<ping/>"))
+            Assert.Contains("Failed to find in the domain file", api.getLastError())
             Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob")))
             Assert.Equal(0L, api.loadResponse(api.getResponse()))
             Assert.Equal("MCCI_MT000300.Message", api.getCurrentType())
@@ -98,7 +103,9 @@ Public Class SendTests
     <Fact>
     Sub EmptyHeaderFormIsAnswered()
         Using server As New EhrServer()
-            Dim api As eClaimsAPI.Api = Connect(NewApi(NewBase(server.Port)), "EHR_USIP3")
+            ' The first server's URL goes nowhere: the second one's own URL is used.
+            Dim base As String = NewBase(server.Port, territoryEdit:=Function(text) text.Replace(":" & server.Port & "/ehr/", ":1/ehr/"))
+            Dim api As eClaimsAPI.Api = Connect(NewApi(base), "EHR_USIP3")
             Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob", "C-1")))
             Assert.Equal(0L, api.loadResponse(api.getResponse()))
             Assert.Equal("FICR_IN610102", api.getCurrentType())

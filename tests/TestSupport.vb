@@ -62,10 +62,10 @@ Module TestSupport
         Return api.getRequest()
     End Function
 
-    Function BuildPollRequest(ByVal api As eClaimsAPI.Api, ByVal sender As String) As String
+    Function BuildPollRequest(ByVal api As eClaimsAPI.Api, ByVal sender As String, Optional ByVal createTime As String = "20261201120000", Optional ByVal msgId As String = "1") As String
         Assert.Equal(0L, api.createRequest("PollRequest"))
-        api.setValue("CREATE_TM", "20261201120000")
-        api.setValue("MSG_ID", "1")
+        api.setValue("CREATE_TM", createTime)
+        api.setValue("MSG_ID", msgId)
         api.setValue("SEND_APPL_ID", sender)
         api.setValue("PRVSEND_APPL_ID", "clinic-org")
         api.setValue("ATTENTION", "claims")
