@@ -236,8 +236,7 @@ Public Class Polling : Implements IPolling
 ' kept. A runtime error has a positive number, which is returned negated as an error.
 errHandler:
         If Err.Number <> 0 Then
-            m_api.setLastError(-Math.Abs(Err.Number), Err.Description)
-            poll = -Math.Abs(Err.Number)
+            poll = m_api.setLastError(-Math.Abs(Err.Number), Err.Description)
         End If
     End Function
 

@@ -19,9 +19,9 @@ Public Class PollTests
             Dim api As eClaimsAPI.Api = Connect(server.Port, "bob", polling)
             Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob", "C-1")))
             Assert.Equal(0L, api.send(BuildClaimRequest(api, "bob", "C-2")))
-            Dim tempFiles As Integer = IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Length
+            Dim tempFiles As Integer = TempFileCount()
             Assert.Equal(0L, polling.poll(BuildPollRequest(api, "bob")))
-            Assert.Equal(tempFiles, IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Length)
+            Assert.Equal(tempFiles, TempFileCount())
             Assert.Equal(1L, polling.hasPollResponse())
             Assert.Contains("extension=""C-1""", polling.getPollResponse())
             Assert.Equal(1L, polling.hasPollResponse())

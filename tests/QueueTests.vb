@@ -7,11 +7,11 @@ Public Class QueueTests
         Dim api As eClaimsAPI.Api = NewApi(NewBase())
         Dim user As String = "q" & Guid.NewGuid().ToString("N")
         Assert.Equal(0L, api.enableQueuing(user, "secret", ""))
-        Dim tempFiles As Integer = IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Length
+        Dim tempFiles As Integer = TempFileCount()
         Assert.Equal(0L, api.put("<first/>", "PUT"))
         Threading.Thread.Sleep(1100)
         Assert.Equal(0L, api.put("<second/>", "GET"))
-        Assert.Equal(tempFiles, IO.Directory.GetFiles(IO.Path.GetTempPath(), "tmp*.tmp").Length)
+        Assert.Equal(tempFiles, TempFileCount())
         ' Disabled, the queue takes nothing but keeps what it holds.
         Assert.Equal(0L, api.disableQueuing())
         Assert.Equal(-44L, api.put("<late/>", "PUT"))

@@ -32,6 +32,11 @@ Module TestSupport
         End Using
     End Function
 
+    ''' <summary>How many temp files the runtime's GetTempFileName has left in the temp folder.</summary>
+    Function TempFileCount() As Integer
+        Return Directory.GetFiles(Path.GetTempPath(), "tmp*.tmp").Length
+    End Function
+
     ''' <summary>An Api initialized in the given folder, with no auth token cached from an earlier test.</summary>
     Function NewApi(ByVal base As String) As eClaimsAPI.Api
         File.Delete(TokenCache)
