@@ -83,7 +83,7 @@ Public Class Api
         ' In VB, Nothing = "" is True, so the second test alone also covers Nothing. Or evaluates
         ' both sides, which does no harm here because neither throws.
         If (strBasePath Is Nothing) Or (strBasePath = "") Then _
-             Return setLastError(-61, "setBaseFolder: " & -61)
+             Return setLastError(RxError.ERR_ARG_EMPTY, "setBaseFolder: " & RxError.ERR_ARG_EMPTY)
         RxUtils.setApiBaseFolder(strBasePath)
         Return 0
     End Function
@@ -105,9 +105,9 @@ Public Class Api
         ' An earlier failed call leaves its number in Err; the result below must not take it.
         Err.Clear()
         If (territory Is Nothing) Or (territory = "") Then _
-            Return setLastError(-61, "init: " & -61)
+            Return setLastError(RxError.ERR_ARG_EMPTY, "init: " & RxError.ERR_ARG_EMPTY)
         If (domain Is Nothing) Or (domain = "") Then _
-            Return setLastError(-61, "init: " & -61)
+            Return setLastError(RxError.ERR_ARG_EMPTY, "init: " & RxError.ERR_ARG_EMPTY)
 
         ' Stored before the config file is read, so they stay set even if init fails later.
         m_territory = territory
@@ -129,7 +129,7 @@ Public Class Api
             ' A missing file and malformed XML both end in -13.
             xmlConfig.Load(strCfgFile)
         Catch ex As Exception
-            Return setLastError(-13,
+            Return setLastError(RxError.ERR_LOAD_API_CONFIG,
                             "Initialize: Failed to open API config file " & strCfgFile)
         End Try
 
@@ -155,7 +155,7 @@ Public Class Api
         Catch ex As Exception
             ' Returning here skips every later component, so m_initialized stays False and all
             ' building methods return the stored code.
-            Return setLastError(-39, "Failed to instantiate the logger COM object.")
+            Return setLastError(RxError.ERR_CREATE_LOGGER, "Failed to instantiate the logger COM object.")
         End Try
 
         ' initialize the messaging object
@@ -166,7 +166,7 @@ Public Class Api
                 m_implMessaging.init(Me, strCfgFile, territory, domain)
             End If
         Catch ex As Exception
-            Return setLastError(-34, "Failed to instantiate the messaging COM object.")
+            Return setLastError(RxError.ERR_CREATE_MESSAGING, "Failed to instantiate the messaging COM object.")
         End Try
 
         ' The flag is set once logging and messaging exist, before transmitter and queuing are
@@ -185,7 +185,7 @@ Public Class Api
         Catch ex As Exception
             ' Returning here skips queuing, but building is already enabled, so getStatus will
             ' lack TRANSMITTER_OK and QUEUING_OK.
-            Return setLastError(-38, "Failed to instantiate the transmitter COM object.")
+            Return setLastError(RxError.ERR_CREATE_TRANSMITTER, "Failed to instantiate the transmitter COM object.")
         End Try
 
         '' initialize the queuing object
@@ -197,7 +197,7 @@ Public Class Api
                 m_implQueuing.init(Me, strCfgFile)
             End If
         Catch ex As Exception
-            Return setLastError(-35, "Failed to instantiate the queuing COM object.")
+            Return setLastError(RxError.ERR_CREATE_QUEUING, "Failed to instantiate the queuing COM object.")
         End Try
 
         ' Records the current VB Err number and text as the last error and returns that number.
@@ -457,7 +457,7 @@ Public Class Api
         If Not (m_implTransmitter Is Nothing) Then
             Return m_implTransmitter.setServer(strServerName)
         End If
-        Return setLastError(-38, "Failed to instantiate the transmitter COM object.")
+        Return setLastError(RxError.ERR_CREATE_TRANSMITTER, "Failed to instantiate the transmitter COM object.")
     End Function
 
     '------------------------------------------------------------
@@ -474,7 +474,7 @@ Public Class Api
         If Not (m_implTransmitter Is Nothing) Then
             Return m_implTransmitter.addXmlToHeader(strPrefix, strNamespace, strName, innerXml)
         End If
-        Return setLastError(-38, "Failed to instantiate the transmitter COM object.")
+        Return setLastError(RxError.ERR_CREATE_TRANSMITTER, "Failed to instantiate the transmitter COM object.")
     End Function
 
     '------------------------------------------------------------
@@ -489,7 +489,7 @@ Public Class Api
         If Not (m_implTransmitter Is Nothing) Then
             Return m_implTransmitter.setUserCredentials(userName, password, role)
         End If
-        Return setLastError(-38, "Failed to instantiate the transmitter COM object.")
+        Return setLastError(RxError.ERR_CREATE_TRANSMITTER, "Failed to instantiate the transmitter COM object.")
     End Function
 
     '------------------------------------------------------------
@@ -500,7 +500,7 @@ Public Class Api
         If Not (m_implTransmitter Is Nothing) Then
             Return m_implTransmitter.send(strMsg)
         End If
-        Return setLastError(-38, "Failed to instantiate the transmitter COM object.")
+        Return setLastError(RxError.ERR_CREATE_TRANSMITTER, "Failed to instantiate the transmitter COM object.")
     End Function
 
     '------------------------------------------------------------
@@ -510,7 +510,7 @@ Public Class Api
         If Not (m_implTransmitter Is Nothing) Then
             Return m_implTransmitter.getResponse()
         End If
-        Return setLastError(-38, "Failed to instantiate the transmitter COM object.")
+        Return setLastError(RxError.ERR_CREATE_TRANSMITTER, "Failed to instantiate the transmitter COM object.")
     End Function
 
 
@@ -736,7 +736,7 @@ Public Class Api
             put = m_implQueuing.put(msg, ttlType)
             m_implLogger.logDebug("Put message in the Queue: " & msg)
         Else
-            Return setLastError(-35, "Failed to instantiate the queuing COM object.")
+            Return setLastError(RxError.ERR_CREATE_QUEUING, "Failed to instantiate the queuing COM object.")
         End If
     End Function
 
@@ -750,7 +750,7 @@ Public Class Api
             pull = m_implQueuing.pull()
             m_implLogger.logDebug("Pulled message from the Queue ")
         Else
-            setLastError(-35, "Failed to instantiate the queuing COM object.")
+            setLastError(RxError.ERR_CREATE_QUEUING, "Failed to instantiate the queuing COM object.")
             ' Nothing is the not-available result; the error number stays in the handler.
             Return Nothing
         End If
@@ -763,7 +763,7 @@ Public Class Api
         If Not (m_implQueuing Is Nothing) Then
             Return m_implQueuing.discardQueue()
         End If
-        Return setLastError(-35, "Failed to instantiate the queuing COM object.")
+        Return setLastError(RxError.ERR_CREATE_QUEUING, "Failed to instantiate the queuing COM object.")
     End Function
 
     '------------------------------------------------------------
@@ -806,7 +806,7 @@ Public Class Api
         If Not (m_implTransmitter Is Nothing) Then
             Return m_implTransmitter.enableCompression()
         End If
-        Return setLastError(-38, "Failed to instantiate the transmitter COM object.")
+        Return setLastError(RxError.ERR_CREATE_TRANSMITTER, "Failed to instantiate the transmitter COM object.")
     End Function
 
     ''------------------------------------------------------------
@@ -816,7 +816,7 @@ Public Class Api
         If Not (m_implTransmitter Is Nothing) Then
             Return m_implTransmitter.disableCompression()
         End If
-        Return setLastError(-38, "Failed to instantiate the transmitter COM object.")
+        Return setLastError(RxError.ERR_CREATE_TRANSMITTER, "Failed to instantiate the transmitter COM object.")
     End Function
 
     ''------------------------------------------------------------
@@ -830,7 +830,7 @@ Public Class Api
         If Not (m_implQueuing Is Nothing) Then
             Return m_implQueuing.enableQueuing(userName, pswd, role)
         End If
-        Return setLastError(-35, "Failed to instantiate the queuing COM object.")
+        Return setLastError(RxError.ERR_CREATE_QUEUING, "Failed to instantiate the queuing COM object.")
     End Function
     ''------------------------------------------------------------
     ''SUMMARY: disable the queueing
@@ -840,7 +840,7 @@ Public Class Api
         If Not (m_implQueuing Is Nothing) Then
             Return m_implQueuing.disableQueuing()
         End If
-        Return setLastError(-35, "Failed to instantiate the queuing COM object.")
+        Return setLastError(RxError.ERR_CREATE_QUEUING, "Failed to instantiate the queuing COM object.")
     End Function
 
     ''------------------------------------------------------------
@@ -928,7 +928,7 @@ Public Class Api
     Public Function setTerritory(ByVal territory As String) As Long
 
         If (territory Is Nothing) Or (territory = "") Then
-            Return setLastError(-61, "setTerritory:Argument cannot be empty.")
+            Return setLastError(RxError.ERR_ARG_EMPTY, "setTerritory:Argument cannot be empty.")
         End If
 
         ' Only this object's field changes. Messaging and transmitter received territory and
@@ -944,7 +944,7 @@ Public Class Api
     Public Function setDomain(ByVal domain As String) As Long
 
         If (domain Is Nothing) Or (domain = "") Then
-            Return setLastError(-61, "setDomain:Argument cannot be empty.")
+            Return setLastError(RxError.ERR_ARG_EMPTY, "setDomain:Argument cannot be empty.")
         End If
 
         ' As with setTerritory, the components already initialized keep the domain they were
@@ -974,7 +974,7 @@ Public Class Api
         Try
             xmlConfig.Load(strCfgFile)
         Catch ex As Exception
-            Return setLastError(-13,
+            Return setLastError(RxError.ERR_LOAD_API_CONFIG,
                             "Initialize: Failed to open API config file " & strCfgFile)
         End Try
 
@@ -993,7 +993,7 @@ Public Class Api
         ' Injected components replace whatever init created. Together with setMessaging and
         ' setInitialized they allow the facade to be used without calling init.
         If logger Is Nothing Then
-            Return setLastError(-61, "setLogger:Argument cannot be empty.")
+            Return setLastError(RxError.ERR_ARG_EMPTY, "setLogger:Argument cannot be empty.")
         End If
         m_implLogger = logger
         Return 0
@@ -1009,7 +1009,7 @@ Public Class Api
     ''SUMMARY: set the messaging object
     Public Function setMessaging(ByVal messaging As IMessaging) As Long
         If messaging Is Nothing Then
-            Return setLastError(-61, "setMessaging:Argument cannot be empty.")
+            Return setLastError(RxError.ERR_ARG_EMPTY, "setMessaging:Argument cannot be empty.")
         End If
         m_implMessaging = messaging
         Return 0
@@ -1018,7 +1018,7 @@ Public Class Api
     ''SUMMARY: set the transmitter object
     Public Function setTransmitter(ByVal transmitter As ITransmitter) As Long
         If transmitter Is Nothing Then
-            Return setLastError(-61, "setTransmitter:Argument cannot be empty.")
+            Return setLastError(RxError.ERR_ARG_EMPTY, "setTransmitter:Argument cannot be empty.")
         End If
         m_implTransmitter = transmitter
         Return 0
@@ -1027,7 +1027,7 @@ Public Class Api
     ''SUMMARY: set the queueing object
     Public Function setQueuing(ByVal queuing As IQueuing) As Long
         If queuing Is Nothing Then
-            Return setLastError(-61, "setQueuing:Argument cannot be empty.")
+            Return setLastError(RxError.ERR_ARG_EMPTY, "setQueuing:Argument cannot be empty.")
         End If
         m_implQueuing = queuing
         Return 0
@@ -1046,27 +1046,27 @@ Public Class Api
         ' Nothing, blank and whitespace-only values all get the same -25 for all three arguments,
         ' so the code does not say which argument failed.
         If (fileName Is Nothing) Then
-            Return setLastError(-25, "addFileAttachment: " & -25)
+            Return setLastError(RxError.ERR_BAD_PARAM, "addFileAttachment: " & RxError.ERR_BAD_PARAM)
         End If
 
         If (fileName.Trim().Length = 0) Then
-            Return setLastError(-25, "addFileAttachment: " & -25)
+            Return setLastError(RxError.ERR_BAD_PARAM, "addFileAttachment: " & RxError.ERR_BAD_PARAM)
         End If
 
         If (fileDescription Is Nothing) Then
-            Return setLastError(-25, "addFileAttachment: " & -25)
+            Return setLastError(RxError.ERR_BAD_PARAM, "addFileAttachment: " & RxError.ERR_BAD_PARAM)
         End If
 
         If (fileDescription.Trim().Length = 0) Then
-            Return setLastError(-25, "addFileAttachment: " & -25)
+            Return setLastError(RxError.ERR_BAD_PARAM, "addFileAttachment: " & RxError.ERR_BAD_PARAM)
         End If
 
         If (filePath Is Nothing) Then
-            Return setLastError(-25, "addFileAttachment: " & -25)
+            Return setLastError(RxError.ERR_BAD_PARAM, "addFileAttachment: " & RxError.ERR_BAD_PARAM)
         End If
 
         If (filePath.Trim().Length = 0) Then
-            Return setLastError(-25, "addFileAttachment: " & -25)
+            Return setLastError(RxError.ERR_BAD_PARAM, "addFileAttachment: " & RxError.ERR_BAD_PARAM)
         End If
 
         Try
@@ -1075,7 +1075,7 @@ Public Class Api
             ' -112. The messaging call has no initialized check, so a Nothing component also ends
             ' up at -112.
             If Not (IO.File.Exists(filePath)) Then
-                Return setLastError(-112, "addFileAttachment: " & -112)
+                Return setLastError(RxError.ERR_FILE_NOTFOUND, "addFileAttachment: " & RxError.ERR_FILE_NOTFOUND)
             End If
 
             ' The whole file is read into memory, and Base64 grows it by 4/3: 3 bytes become 4
@@ -1085,7 +1085,7 @@ Public Class Api
             Return m_implMessaging.addFileAttachment(fileName, fileDescription, sBase64String)
 
         Catch ex As Exception
-            Return setLastError(-112, "addFileAttachment: " & -112)
+            Return setLastError(RxError.ERR_FILE_NOTFOUND, "addFileAttachment: " & RxError.ERR_FILE_NOTFOUND)
         End Try
 
     End Function

@@ -58,7 +58,7 @@ Public Class Logger
         Try
             xmlDoc.Load(strApiCfgFile)
         Catch ex As Exception
-            init = m_api.setLastError(-13, "Initialize: Failed to open API config file " & strApiCfgFile)
+            init = m_api.setLastError(RxError.ERR_LOAD_API_CONFIG, "Initialize: Failed to open API config file " & strApiCfgFile)
             Exit Function
         End Try
 

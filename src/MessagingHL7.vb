@@ -87,7 +87,7 @@ Public Class MessagingHL7
         Try
             xmlApiCfg.Load(strApiCfgFile)
         Catch e As Exception
-            Return m_api.setLastError(-13, "Initialize: Failed to open API config file " & strApiCfgFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_API_CONFIG, "Initialize: Failed to open API config file " & strApiCfgFile)
         End Try
 
         Dim attrValidate As XmlAttribute
@@ -109,11 +109,11 @@ Public Class MessagingHL7
         End If
 
         Dim nodeTerritory As XmlNode = xmlApiCfg.SelectSingleNode("//CONFIG/TERRITORY[@NAME='" & territory & "']")
-        If nodeTerritory Is Nothing Then Return m_api.setLastError(-3, "Initialize: Failed to find territory " & territory & " in " & strApiCfgFile)
+        If nodeTerritory Is Nothing Then Return m_api.setLastError(RxError.ERR_LOAD_TERRITORY_CFG, "Initialize: Failed to find territory " & territory & " in " & strApiCfgFile)
         Dim strTerritoryFolder As String = RxUtils.getApiFolder() & nodeTerritory.SelectSingleNode("@CONFIG").Value
 
         Dim nodeDomain As XmlNode = nodeTerritory.SelectSingleNode("DOMAIN[@NAME='" & domain & "']")
-        If nodeDomain Is Nothing Then Return m_api.setLastError(-4, "Initialize: Failed to find domain " & domain & " in " & strApiCfgFile)
+        If nodeDomain Is Nothing Then Return m_api.setLastError(RxError.ERR_LOAD_DOMAIN_CFG, "Initialize: Failed to find domain " & domain & " in " & strApiCfgFile)
         strDomainCfgFile = RxUtils.getApiFolder() & nodeDomain.SelectSingleNode("@CONFIG").Value
         ' Keeps the folder of the domain file, with its trailing separator, for resolving template
         ' and mapping names; both separator kinds count. Example: "cfg\dom\domain.xml" has "\" at
@@ -123,7 +123,7 @@ Public Class MessagingHL7
         Try
             m_xmlDomainCfg.Load(strDomainCfgFile)
         Catch e As Exception
-            Return m_api.setLastError(-4, "Initialize: Failed to load domain configuration file " & strDomainCfgFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_DOMAIN_CFG, "Initialize: Failed to load domain configuration file " & strDomainCfgFile)
         End Try
 
         Return 0
@@ -135,7 +135,7 @@ Public Class MessagingHL7
         m_crtPhase = PHASE_REQUEST
 
         If strMsgName Is Nothing Or strMsgName = "" Then
-            Return m_api.setLastError(-61, "createRequest: Argument cannot be empty.")
+            Return m_api.setLastError(RxError.ERR_ARG_EMPTY, "createRequest: Argument cannot be empty.")
         End If
         m_api.getLogger().logInfo("createRequest(" & strMsgName & ")")
 
@@ -145,7 +145,7 @@ Public Class MessagingHL7
         If nodeMessage Is Nothing Then
             nodeMessage = m_xmlDomainCfg.SelectSingleNode("//DOMAIN/MSG_TYPES/TYPE[INTERACTION_ID='" & strMsgName & "']")
             If nodeMessage Is Nothing Then
-                Return m_api.setLastError(-2, "createRequest: Failed to find in the domain file a message named " & strMsgName)
+                Return m_api.setLastError(RxError.ERR_MSG_NAME_NOT_FOUND, "createRequest: Failed to find in the domain file a message named " & strMsgName)
             Else
                 ' strMsgName is actually an interactionId
                 m_strInteractionId = strMsgName
@@ -164,14 +164,14 @@ Public Class MessagingHL7
             m_xmldoc.Load(m_strDomainPath & strTemplateCfgFile)
             m_xmlTpl.Load(m_strDomainPath & strTemplateCfgFile)
         Catch e As Exception
-            Return m_api.setLastError(-5, "createRequest: Failed to load template file " & m_strDomainPath & strTemplateCfgFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_TEMPLATE, "createRequest: Failed to load template file " & m_strDomainPath & strTemplateCfgFile)
         End Try
 
         strTemplateCfgFile = nodeMessage.SelectSingleNode("MAPPING").InnerText.Trim()
         Try
             m_xmlMap.Load(m_strDomainPath & strTemplateCfgFile)
         Catch e As Exception
-            Return m_api.setLastError(-6, "createRequest: Failed to load mapping file " & m_strDomainPath & strTemplateCfgFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_MAPPING, "createRequest: Failed to load mapping file " & m_strDomainPath & strTemplateCfgFile)
         End Try
 
         Dim nodeRoot As XmlNode
@@ -191,7 +191,7 @@ Public Class MessagingHL7
 
         Err.Clear()
         If strSectionName Is Nothing OrElse strSectionName.Trim() = "" Then
-            Return m_api.setLastError(-60, "addSection: Name of the section or value cannot be empty.")
+            Return m_api.setLastError(RxError.ERR_VAR_EMPTY, "addSection: Name of the section or value cannot be empty.")
         End If
         ' Map element names must be upper case, since every name is upper-cased before lookup.
         strSectionName = strSectionName.ToUpper()
@@ -210,7 +210,7 @@ Public Class MessagingHL7
         Dim nodes As XmlNodeList = m_xmlTpl.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap))
         Dim nodeCountInTemplateDoc As Integer = nodes.Count
         If nodeCountInTemplateDoc = 0 Then
-            Return m_api.setLastError(-56, "addSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
+            Return m_api.setLastError(RxError.ERR_SECTION_XPATH, "addSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
         End If
 
         Dim strRelativeXpath As String
@@ -228,7 +228,7 @@ Public Class MessagingHL7
             'relative path for section
             strRelativeXpath = strSectionXpathInMap.Substring(nCrtSectionXpathLength)
         Else
-            Return m_api.setLastError(-56, "addSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
+            Return m_api.setLastError(RxError.ERR_SECTION_XPATH, "addSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
         End If
 
         ' look in current section and see if something can be written
@@ -263,7 +263,7 @@ Public Class MessagingHL7
             ' at the end of addSection the node in map takes into consideration our section
             m_crtNodeInMap = m_tempCrtNodeInMap
         Catch e As System.Exception
-            Return m_api.setLastError(-56, "addSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
+            Return m_api.setLastError(RxError.ERR_SECTION_XPATH, "addSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
         End Try
         Return 0
     End Function
@@ -272,7 +272,7 @@ Public Class MessagingHL7
 
         Err.Clear()
         If sectionName Is Nothing OrElse sectionName.Trim() = "" Then
-            Return m_api.setLastError(-60, "endSection: Name of the section or value cannot be empty.")
+            Return m_api.setLastError(RxError.ERR_VAR_EMPTY, "endSection: Name of the section or value cannot be empty.")
         End If
         sectionName = sectionName.ToUpper()
 
@@ -284,7 +284,7 @@ Public Class MessagingHL7
             ' open section. The root pseudo-section has an empty name and cannot match, because
             ' empty names are rejected above.
             If m_crtSectionInDoc.GetSectionName() <> sectionName Then
-                Return m_api.setLastError(-64, "endSection does not match the addSection for a section named " & sectionName)
+                Return m_api.setLastError(RxError.ERR_SECTION_MISMATCH, "endSection does not match the addSection for a section named " & sectionName)
             End If
             m_sectionsInDoc.Pop()
             Try
@@ -352,14 +352,14 @@ Public Class MessagingHL7
 
         Err.Clear()
         If strSectionName Is Nothing Or strSectionName = "" Then
-            Return m_api.setLastError(-60, "addSectionNode: Name of the section or value cannot be empty.")
+            Return m_api.setLastError(RxError.ERR_VAR_EMPTY, "addSectionNode: Name of the section or value cannot be empty.")
         End If
         strSectionName = strSectionName.ToUpper()
 
         m_api.getLogger().logInfo("addSectionNode(" & strSectionName & ")")
 
         If newNode Is Nothing Then
-            Return m_api.setLastError(-111, "addSectionNode: Failed to load the given XML fragment " & strSectionName)
+            Return m_api.setLastError(RxError.ERR_XML_FRAGMENT, "addSectionNode: Failed to load the given XML fragment " & strSectionName)
         End If
 
         Dim strSectionXpathInMap As String
@@ -383,7 +383,7 @@ Public Class MessagingHL7
             ' is.
             nodeInsertPoint.ParentNode.InsertBefore(m_xmldoc.ImportNode(newNode, True), nodeInsertPoint)
         Catch e As System.Exception
-            Err.Number = -20
+            Err.Number = RxError.ERR_SECT_NOT_FOUND
             Err.Description = "addSectioNode: Failed to find in the template a section named: " & strSectionName
             ' Err is cleared when the Catch ends, so the error is recorded here.
             Return m_api.setLastError(Err.Number, "addSectionNode: " & Err.Description)
@@ -397,14 +397,14 @@ Public Class MessagingHL7
 
         Err.Clear()
         If strSectionName Is Nothing Or strSectionName = "" Then
-            Return m_api.setLastError(-60, "addSectionXml: Name of the section or value cannot be empty.")
+            Return m_api.setLastError(RxError.ERR_VAR_EMPTY, "addSectionXml: Name of the section or value cannot be empty.")
         End If
         strSectionName = strSectionName.ToUpper()
 
         m_api.getLogger().logInfo("addSectionXml " & strSectionName & ", " & strXmlValue)
 
         If strXmlValue = Nothing OrElse strXmlValue.Trim() = "" Then
-            Return m_api.setLastError(-111, "addSectionXml: Failed to load the given XML fragment " & strSectionName)
+            Return m_api.setLastError(RxError.ERR_XML_FRAGMENT, "addSectionXml: Failed to load the given XML fragment " & strSectionName)
         End If
 
         Dim xmlSectionSubtree As New Xml.XmlDocument
@@ -436,7 +436,7 @@ Public Class MessagingHL7
             Dim newSubtreeImported As Xml.XmlNode = m_xmldoc.ImportNode(xmlSectionSubtree.FirstChild, True)
             nodeInsertPoint.ParentNode.InsertBefore(newSubtreeImported.FirstChild, nodeInsertPoint)
         Catch e As System.Exception
-            Err.Number = -20
+            Err.Number = RxError.ERR_SECT_NOT_FOUND
             Err.Description = "addSectionXml: Failed to find in the template a section named: " & strSectionName
             ' Err is cleared when the Catch ends, so the error is recorded here.
             Return m_api.setLastError(Err.Number, "addSectionXml: " & Err.Description)
@@ -449,7 +449,7 @@ Public Class MessagingHL7
 
         Err.Clear()
         If strVarName Is Nothing Or strVarName = "" Then
-            Return m_api.setLastError(-60, "setValue: Name of the section or value cannot be empty.")
+            Return m_api.setLastError(RxError.ERR_VAR_EMPTY, "setValue: Name of the section or value cannot be empty.")
         End If
         strVarName = strVarName.ToUpper()
 
@@ -473,7 +473,7 @@ Public Class MessagingHL7
         End If
 
         If IsNothing(nodeList) Then
-            Return m_api.setLastError(-14, "setValue: Failed to find in the template a variable named " & strVarName & ". Please check the XPATH in the mapping file.")
+            Return m_api.setLastError(RxError.ERR_VAR_NOT_FOUND, "setValue: Failed to find in the template a variable named " & strVarName & ". Please check the XPATH in the mapping file.")
         End If
 
         ' Writes into at most one match: the first whose current value is empty, or with bAppend
@@ -547,7 +547,7 @@ Public Class MessagingHL7
         ' No match at all, or every match already filled while bAppend is False, ends here with
         ' -14.
         If Not bIsWritten Then
-            Err.Number = -14
+            Err.Number = RxError.ERR_VAR_NOT_FOUND
             Err.Description = "setValue: Failed to find in the template a variable named " & strVarName
         End If
         Return m_api.setLastError(Err.Number, Err.Description)
@@ -558,7 +558,7 @@ Public Class MessagingHL7
 
         Err.Clear()
         If strVarName Is Nothing Or strVarName = "" Then
-            Return m_api.setLastError(-60, "setAllValues: Name of the section or value cannot be empty.")
+            Return m_api.setLastError(RxError.ERR_VAR_EMPTY, "setAllValues: Name of the section or value cannot be empty.")
         End If
         strVarName = strVarName.ToUpper()
 
@@ -611,7 +611,7 @@ ProcError:
         End If
 
         If result <> 0 Then
-            Return m_api.setLastError(-108, "finalizeRequest: Failed to remove the empty template sections.")
+            Return m_api.setLastError(RxError.ERR_REMOVE_TMPL_SECT, "finalizeRequest: Failed to remove the empty template sections.")
         End If
 
         Try
@@ -624,11 +624,11 @@ ProcError:
         ' strip every empty attribute, value="" included, after which SolveIVL could no longer
         ' find and remove those empty interval children.
         If SolveIVL() <> 0L Then
-            Return m_api.setLastError(-65, "finalizeRequest: Failed to clean up IVL section")
+            Return m_api.setLastError(RxError.ERR_IVL, "finalizeRequest: Failed to clean up IVL section")
         End If
 
         If SolveNullFlavor() <> 0L Then
-            Return m_api.setLastError(-55, "finalizeRequest: Failed to clean up nullFlavor attributes.")
+            Return m_api.setLastError(RxError.ERR_NULL_FLAVOR, "finalizeRequest: Failed to clean up nullFlavor attributes.")
         End If
 
         ' Saved before validation, so a message that fails validation is still logged.
@@ -638,7 +638,7 @@ ProcError:
         ' warnings.
         If m_validate Then
             If ValidateRequest() <> 0 Then
-                Return m_api.setLastError(-28, "finalizeRequest: The business validation (as defined in the mapping file) of xml message failed.")
+                Return m_api.setLastError(RxError.ERR_VALIDATION, "finalizeRequest: The business validation (as defined in the mapping file) of xml message failed.")
             End If
         End If
 
@@ -667,7 +667,7 @@ ProcError:
         m_strInteractionId = Nothing
 
         If strXmlResponse Is Nothing Or strXmlResponse = "" Then
-            Return m_api.setLastError(-61, "loadResponse: Argument cannot be empty.")
+            Return m_api.setLastError(RxError.ERR_ARG_EMPTY, "loadResponse: Argument cannot be empty.")
         End If
 
         Try
@@ -677,7 +677,7 @@ ProcError:
             m_xmldoc.LoadXml(strXmlResponse)
             m_api.getLogger().logInfo("loadResponse: response message loaded successfully")
         Catch e As System.Exception
-            Return m_api.setLastError(-7, "Failed to load the XML response string.")
+            Return m_api.setLastError(RxError.ERR_LOAD_RESPONSE, "Failed to load the XML response string.")
         End Try
 
         Dim xmlel As XmlElement
@@ -686,7 +686,7 @@ ProcError:
         If m_api.getTramsmitterImpl().getIsEmptySoapHeader() Then
 
             xmlel = m_xmldoc.SelectSingleNode("//*/interactionId")
-            If xmlel Is Nothing Then Return m_api.setLastError(-22, "loadResponse: Failed to find interactionId in the given response message.")
+            If xmlel Is Nothing Then Return m_api.setLastError(RxError.ERR_INTERACTIONID, "loadResponse: Failed to find interactionId in the given response message.")
             m_strInteractionId = xmlel.GetAttribute("extension")
         Else
             xmlel = m_xmldoc.SelectSingleNode("/*")
@@ -701,7 +701,7 @@ ProcError:
 
             nodeMessage = m_xmlDomainCfg.SelectSingleNode("//DOMAIN/MSG_TYPES/TYPE[INTERACTION_ID='" & m_strInteractionId & "']")
             If nodeMessage Is Nothing Then
-                Return m_api.setLastError(-9, "loadResponse: Failed to find in the domain.cfg file the definition for interactionId " & m_strInteractionId)
+                Return m_api.setLastError(RxError.ERR_MSG_TYPE_NOT_FOUND, "loadResponse: Failed to find in the domain.cfg file the definition for interactionId " & m_strInteractionId)
             Else
                 ' we need to remove the soapBody
                 m_xmldoc.RemoveAll()
@@ -716,7 +716,7 @@ ProcError:
             ' Name lookups for reading start again at the map root.
             m_crtNodeInMap = m_xmlMap.DocumentElement
         Catch e As Exception
-            Return m_api.setLastError(-6, "loadResponse: Failed to load mapping file " & strTemplateCfgFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_MAPPING, "loadResponse: Failed to load mapping file " & strTemplateCfgFile)
         End Try
         m_api.getLogger().logInfo("loadResponse: loaded mapping file " & m_strDomainPath & strTemplateCfgFile)
 
@@ -730,7 +730,7 @@ ProcError:
     Public Function getValue(ByVal strVarName As String) As String Implements IMessaging.getValue
 
         If strVarName Is Nothing Or strVarName = "" Then
-            m_api.setLastError(-60, "getValue: Name of the section or value cannot be empty.")
+            m_api.setLastError(RxError.ERR_VAR_EMPTY, "getValue: Name of the section or value cannot be empty.")
             Return Nothing
         End If
         strVarName = strVarName.ToUpper()
@@ -771,7 +771,7 @@ ProcError:
     Public Function getValueAsNode(ByVal strVarName As String) As Xml.XmlNode Implements IMessaging.getValueAsNode
 
         If strVarName Is Nothing Or strVarName = "" Then
-            m_api.setLastError(-60, "getValueAsNode: Name of the section or value cannot be empty.")
+            m_api.setLastError(RxError.ERR_VAR_EMPTY, "getValueAsNode: Name of the section or value cannot be empty.")
             Return Nothing
         End If
         strVarName = strVarName.ToUpper()
@@ -799,7 +799,7 @@ ProcError:
     Public Function getValueAsXml(ByVal strVarName As String) As String Implements IMessaging.getValueAsXml
 
         If strVarName Is Nothing Or strVarName = "" Then
-            m_api.setLastError(-60, "getValueAsXml: Name of the section or value cannot be empty.")
+            m_api.setLastError(RxError.ERR_VAR_EMPTY, "getValueAsXml: Name of the section or value cannot be empty.")
             Return Nothing
         End If
         strVarName = strVarName.ToUpper()
@@ -827,7 +827,7 @@ ProcError:
 
     Public Function hasNextSection(ByVal strSectionName As String) As Boolean Implements IMessaging.hasNextSection
         If strSectionName Is Nothing Or strSectionName = "" Then
-            m_api.setLastError(-60, "hasNextSection: Name of the section or value cannot be empty.")
+            m_api.setLastError(RxError.ERR_VAR_EMPTY, "hasNextSection: Name of the section or value cannot be empty.")
             Return False
         End If
         strSectionName = strSectionName.ToUpper()
@@ -883,7 +883,7 @@ ProcError:
                         'relative path for section
                         strRelativeXpath = strSectionXpathInMap.Substring(nCrtSectionXpathLength)
                     Else
-                        m_api.setLastError(-56, "hasNextSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
+                        m_api.setLastError(RxError.ERR_SECTION_XPATH, "hasNextSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
                         Return False
 
                     End If
@@ -952,7 +952,7 @@ ProcError:
 
     Public Function hasRecursiveSection(ByVal strSectionName As String) As Boolean Implements IMessaging.hasRecursiveSection
         If strSectionName Is Nothing Or strSectionName = "" Then
-            m_api.setLastError(-60, "hasRecursiveSection: Name of the section or value cannot be empty.")
+            m_api.setLastError(RxError.ERR_VAR_EMPTY, "hasRecursiveSection: Name of the section or value cannot be empty.")
             Return False
         End If
         strSectionName = strSectionName.ToUpper()
@@ -1049,7 +1049,7 @@ ProcError:
 
     Public Function hasNextValue(ByVal strVarName As String) As Boolean Implements IMessaging.hasNextValue
         If strVarName Is Nothing Or strVarName = "" Then
-            m_api.setLastError(-60, "hasNextValue: Name of the section or value cannot be empty.")
+            m_api.setLastError(RxError.ERR_VAR_EMPTY, "hasNextValue: Name of the section or value cannot be empty.")
             Return False
         End If
         strVarName = strVarName.ToUpper()
@@ -1070,12 +1070,12 @@ ProcError:
             ' m_crtNodeInMap; the first match in document order is used.
             nodeTarget = m_xmlMap.SelectSingleNode("//VALUES/" & m_crtValue)
             If nodeTarget Is Nothing Then
-                m_api.setLastError(-59, "hasNextValue: Failed to find in the mapping file the definition for value " & strVarName)
+                m_api.setLastError(RxError.ERR_VAR_DEF_NOT_FOUND, "hasNextValue: Failed to find in the mapping file the definition for value " & strVarName)
                 Return False
             End If
             Dim attrXpath As XmlAttribute = nodeTarget.GetAttributeNode("XPATH")
             If attrXpath Is Nothing Then
-                m_api.setLastError(-23, "Failed to find attribute XPATH for section/value " & strVarName)
+                m_api.setLastError(RxError.ERR_XPATH_MISSING, "Failed to find attribute XPATH for section/value " & strVarName)
                 Return False
             End If
             Dim strXpathOfValue As String
@@ -1116,7 +1116,7 @@ ProcError:
 
         getNextValue = Nothing
         If strVarName Is Nothing Or strVarName = "" Then
-            m_api.setLastError(-60, "getNextValue: Name of the section or value cannot be empty.")
+            m_api.setLastError(RxError.ERR_VAR_EMPTY, "getNextValue: Name of the section or value cannot be empty.")
             Return Nothing
         End If
         strVarName = strVarName.ToUpper()
@@ -1324,7 +1324,7 @@ ProcError:
 
             attrNode = section.GetAttributeNode("XPATH")
             If attrNode Is Nothing Then
-                Return m_api.setLastError(-23, "finalizeRequest: Failed to find attribute XPATH for section/value " & section.Name)
+                Return m_api.setLastError(RxError.ERR_XPATH_MISSING, "finalizeRequest: Failed to find attribute XPATH for section/value " & section.Name)
             End If
             strXpathOfValue = attrNode.Value
 
@@ -1363,7 +1363,7 @@ ProcError:
             Dim attrNode As XmlAttribute
             attrNode = sectionInMap.GetAttributeNode("XPATH")
             If attrNode Is Nothing Then
-                Return m_api.setLastError(-23, "finalizeRequest: Failed to find attribute XPATH for section/value " & sectionInMap.Name)
+                Return m_api.setLastError(RxError.ERR_XPATH_MISSING, "finalizeRequest: Failed to find attribute XPATH for section/value " & sectionInMap.Name)
             End If
             strXpathOfSectionInMap = attrNode.Value
 
@@ -1470,13 +1470,13 @@ ProcError:
         ' itself is not moved here.
         nodeTarget = m_crtNodeInMap.SelectSingleNode("SECTIONS/" & strSectionName)
         If nodeTarget Is Nothing Then
-            m_api.setLastError(-63, "Failed to find in the mapping file the definition for section " & strSectionName & ", child of section " & m_crtNodeInMap.Name)
+            m_api.setLastError(RxError.ERR_SECT_NOT_DEFINED, "Failed to find in the mapping file the definition for section " & strSectionName & ", child of section " & m_crtNodeInMap.Name)
             Return ""
         End If
 
         Dim attrXpath As XmlAttribute = nodeTarget.GetAttributeNode("XPATH")
         If attrXpath Is Nothing Then
-            m_api.setLastError(-23, "Failed to find attribute XPATH for section/value " & strSectionName)
+            m_api.setLastError(RxError.ERR_XPATH_MISSING, "Failed to find attribute XPATH for section/value " & strSectionName)
             Return ""
         End If
         m_tempCrtNodeInMap = nodeTarget
@@ -1498,18 +1498,18 @@ ProcError:
         Dim nodeTarget As XmlElement
         nodeTarget = m_crtNodeInMap.SelectSingleNode("SECTIONS/" & strSectionName)
         If nodeTarget Is Nothing Then
-            m_api.setLastError(-66, "Failed to find in the mapping file the definition for recursive section " & strSectionName)
+            m_api.setLastError(RxError.ERR_REC_SECT_NOT_DEFINED, "Failed to find in the mapping file the definition for recursive section " & strSectionName)
             Return ""
         End If
 
         Dim attrXpath As XmlAttribute = nodeTarget.GetAttributeNode("XPATH")
         If attrXpath Is Nothing Then
-            m_api.setLastError(-23, "Failed to find attribute XPATH for section/value " & strSectionName)
+            m_api.setLastError(RxError.ERR_XPATH_MISSING, "Failed to find attribute XPATH for section/value " & strSectionName)
             Return ""
         End If
         Dim attrRecXPath As XmlAttribute = nodeTarget.GetAttributeNode("RECURSIVE_XPATH")
         If attrRecXPath Is Nothing Then
-            m_api.setLastError(-67, "Failed to find attribute RECURSIVE_XPATH for section " & strSectionName)
+            m_api.setLastError(RxError.ERR_REC_XPATH_MISSING, "Failed to find attribute RECURSIVE_XPATH for section " & strSectionName)
             Return ""
         End If
         m_tempCrtNodeInMap = nodeTarget
@@ -1523,17 +1523,17 @@ ProcError:
         Dim nodeTarget As XmlElement
         nodeTarget = m_crtNodeInMap.SelectSingleNode("SECTIONS/" & strSectionName)
         If nodeTarget Is Nothing Then
-            m_api.setLastError(-63, "Failed to find in the mapping file the definition for section " & strSectionName & ", child of section " & m_crtNodeInMap.Name)
+            m_api.setLastError(RxError.ERR_SECT_NOT_DEFINED, "Failed to find in the mapping file the definition for section " & strSectionName & ", child of section " & m_crtNodeInMap.Name)
             Return False
         End If
 
         Dim attrWrite As XmlAttribute = nodeTarget.GetAttributeNode("WRITE")
         If attrWrite Is Nothing Then
-            m_api.setLastError(-24, "Failed to find attribute WRITE for section " & strSectionName & ", child of section " & m_crtNodeInMap.Name)
+            m_api.setLastError(RxError.ERR_WRITE_MISSING, "Failed to find attribute WRITE for section " & strSectionName & ", child of section " & m_crtNodeInMap.Name)
             Return False
         Else
             If "1" <> attrWrite.Value Then
-                m_api.setLastError(-21, "Section you are trying to add is defined as read only in mapping file: " & strSectionName & ", child of section " & m_crtNodeInMap.Name)
+                m_api.setLastError(RxError.ERR_SECT_READ_ONLY, "Section you are trying to add is defined as read only in mapping file: " & strSectionName & ", child of section " & m_crtNodeInMap.Name)
                 Return False
             End If
         End If
@@ -1546,13 +1546,13 @@ ProcError:
         ' Failure returns Nothing, while GetSectionXpath returns "", and callers test for each
         ' accordingly.
         If nodeTarget Is Nothing Then
-            m_api.setLastError(-59, "Failed to find in the mapping file the definition for value " & strVarName)
+            m_api.setLastError(RxError.ERR_VAR_DEF_NOT_FOUND, "Failed to find in the mapping file the definition for value " & strVarName)
             Return Nothing
         End If
 
         Dim attrXpath As XmlAttribute = nodeTarget.GetAttributeNode("XPATH")
         If attrXpath Is Nothing Then
-            m_api.setLastError(-23, "Failed to find attribute XPATH for section/value " & strVarName)
+            m_api.setLastError(RxError.ERR_XPATH_MISSING, "Failed to find attribute XPATH for section/value " & strVarName)
             Return Nothing
         End If
         Return attrXpath.Value

@@ -82,7 +82,7 @@ Public Class Polling : Implements IPolling
         m_api.getLogger.logInfo("enablePolling")
 
         If Not m_initialized Then
-            enablePolling = m_api.setLastError(-41, "enablePolling: Failed to initialize the Polling component.")
+            enablePolling = m_api.setLastError(RxError.ERR_INIT_POLLING, "enablePolling: Failed to initialize the Polling component.")
             Exit Function
         End If
 
@@ -90,7 +90,7 @@ Public Class Polling : Implements IPolling
         ' resolves inside the polling folder; a name such as "..\x" is rejected.
         Dim sFolder As String = API_DEF_POLL_FOLDER & userName & "/"
         If Not isInsidePollFolder(sFolder) Then
-            enablePolling = m_api.setLastError(-48, "enablePolling: Failed to create user data folder: invalid user name.")
+            enablePolling = m_api.setLastError(RxError.ERR_FOLDER, "enablePolling: Failed to create user data folder: invalid user name.")
             Exit Function
         End If
 
@@ -113,7 +113,7 @@ Public Class Polling : Implements IPolling
                 MkDir(m_folder)
                 m_api.getLogger.logInfo("Polling:enablePolling: data folder for user " & userName & " created.")
             Catch ex1 As Exception
-                enablePolling = m_api.setLastError(-48, "enablePolling: Failed to create user data folder: error=" & ex1.Message)
+                enablePolling = m_api.setLastError(RxError.ERR_FOLDER, "enablePolling: Failed to create user data folder: error=" & ex1.Message)
                 Exit Function
             End Try
         End Try
@@ -135,7 +135,7 @@ Public Class Polling : Implements IPolling
         m_api.getLogger.logInfo("poll")
 
         If Not m_enabled Then
-            Return m_api.setLastError(-43, "poll: Polling was no enabled.")
+            Return m_api.setLastError(RxError.ERR_POLLING_DISABLED, "poll: Polling was no enabled.")
         End If
 
         Dim ltmp As Long = -1
@@ -150,7 +150,7 @@ Public Class Polling : Implements IPolling
         m_bInGetResponses = False
 
         If savePollingValues() <> 0 Then
-            Return m_api.setLastError(-101, "poll: Failed to save fields from the poll request message.")
+            Return m_api.setLastError(RxError.ERR_POLL_SET, "poll: Failed to save fields from the poll request message.")
         End If
 
         On Error GoTo errHandler
@@ -169,18 +169,18 @@ Public Class Polling : Implements IPolling
             If ltmp = 0 Then ltmp = m_api.loadResponse(m_api.getResponse())
 
             If ltmp <> 0 Then
-                poll = m_api.setLastError(-106, "poll: Communication/SOAP failure. | " & m_api.getLastError())
+                poll = m_api.setLastError(RxError.ERR_COMM, "poll: Communication/SOAP failure. | " & m_api.getLastError())
                 bMoreToSend = False
 
             ElseIf isNACK(sErr) Then
-                poll = m_api.setLastError(-100, "poll: Received NACK during polling. " & sErr)
+                poll = m_api.setLastError(RxError.ERR_POLL_SYS, "poll: Received NACK during polling. " & sErr)
                 bMoreToSend = False
 
             Else
                 '// we have data in the system, process/save it
                 If Not bFileOpened Then  ' first time open file and empty it (ensuring the file is valid)
                     If cleanUpPollResultFile() <> 0 Then
-                        poll = m_api.setLastError(-102, "poll: Failed to open the polling results file.")
+                        poll = m_api.setLastError(RxError.ERR_POLL_FILE, "poll: Failed to open the polling results file.")
                         bMoreToSend = False
                     End If
                 End If
@@ -194,7 +194,7 @@ Public Class Polling : Implements IPolling
                         ' on it stops the cleanup from running again in later passes.
                         bFileOpened = savePollResults()
                         If Not bFileOpened Then
-                            poll = m_api.setLastError(-103, "poll: Failed to save poll results.")
+                            poll = m_api.setLastError(RxError.ERR_POLL_SAVE, "poll: Failed to save poll results.")
                             bMoreToSend = False
                         End If
 
@@ -206,11 +206,11 @@ Public Class Polling : Implements IPolling
                                 '// Build a  PollNext msg using the MSG_ID from the response
                                 norm_PollRequest = buildPollNext(sMsg)
                                 If "" = norm_PollRequest Then
-                                    poll = m_api.setLastError(-104, "poll: Failed to build PollNext request message.")
+                                    poll = m_api.setLastError(RxError.ERR_POLL_NEXT, "poll: Failed to build PollNext request message.")
                                     bMoreToSend = False
                                 End If
                             Else
-                                poll = m_api.setLastError(-9, "poll: " & m_api.getLastError())
+                                poll = m_api.setLastError(RxError.ERR_MSG_TYPE_NOT_FOUND, "poll: " & m_api.getLastError())
                                 bMoreToSend = False
                             End If
                         End If
@@ -254,7 +254,7 @@ errHandler:
         m_api.getLogger.logInfo("hasPollResponse")
 
         If Not m_enabled Then
-            Return m_api.setLastError(-43, "poll: Polling was no enabled.")
+            Return m_api.setLastError(RxError.ERR_POLLING_DISABLED, "poll: Polling was no enabled.")
         End If
 
         On Error GoTo errHandler
@@ -296,7 +296,7 @@ errHandler:
         m_api.getLogger.logInfo("getPollResponse")
 
         If Not m_enabled Then
-            Return m_api.setLastError(-43, "poll: Polling was no enabled.")
+            Return m_api.setLastError(RxError.ERR_POLLING_DISABLED, "poll: Polling was no enabled.")
         End If
 
         Try
@@ -305,8 +305,8 @@ errHandler:
             m_xmldoc.Load(m_sCrtPollResultsFile)
             smsg = m_xmldoc.InnerXml
         Catch ex As Exception
-            Err.Number = -7
-            Err.Description = "getPollResponse: " & CStr(-7)
+            Err.Number = RxError.ERR_LOAD_RESPONSE
+            Err.Description = "getPollResponse: " & CStr(RxError.ERR_LOAD_RESPONSE)
         End Try
 
         m_api.setLastError(Err.Number, Err.Description)
@@ -348,7 +348,7 @@ errHandler:
         For Each node In glistAttn
             node = docnode1.AppendChild(node)
             If node Is Nothing Then
-                m_api.setLastError(-104, "BuildPollNext: failed to restore attentionLine nodes.")
+                m_api.setLastError(RxError.ERR_POLL_NEXT, "BuildPollNext: failed to restore attentionLine nodes.")
                 Exit For
             End If
         Next
@@ -454,28 +454,28 @@ errHandler:
         gsCreateTM = m_api.getValue("CREATE_TM")
         ' Each value is required in turn, and the first empty or failed one stops the extraction.
         If "" = gsCreateTM Or 0 <> m_api.getErrorHandler.getLastErrorNum Then
-            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), -101)
+            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), RxError.ERR_POLL_SET)
             Exit Function
 
         End If
 
         gsProviderID = m_api.getValue("PRVSEND_APPL_ID")
         If "" = gsProviderID Or 0 <> m_api.getErrorHandler.getLastErrorNum Then
-            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), -101)
+            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), RxError.ERR_POLL_SET)
             Exit Function
 
         End If
 
         gsPollMsgID = m_api.getValue("MSG_ID")
         If "" = gsPollMsgID Or 0 <> m_api.getErrorHandler.getLastErrorNum Then
-            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), -101)
+            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), RxError.ERR_POLL_SET)
             Exit Function
 
         End If
 
         gsApplID = m_api.getValue("SEND_APPL_ID")
         If "" = gsApplID Or 0 <> m_api.getErrorHandler.getLastErrorNum Then
-            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), -101)
+            savePollingValues = If(m_api.getErrorHandler.getLastErrorNum <> 0, CLng(m_api.getErrorHandler.getLastErrorNum), RxError.ERR_POLL_SET)
             Exit Function
         End If
 
@@ -483,7 +483,7 @@ errHandler:
 
         If glistAttn Is Nothing Then
             m_api.getLogger.logInfo("SavePollingValues: failed to save <attentionLine> nodes.")
-            savePollingValues = -101
+            savePollingValues = RxError.ERR_POLL_SET
         Else
             m_api.getLogger.logInfo("SavePollingValues: saved " + CStr(glistAttn.Count) + " <attentionLine> nodes.")
             savePollingValues = 0
@@ -540,7 +540,7 @@ errHandler:
             PrintLine(m_PollResultsFileNum, tempFile)
             savePollResults = True
         Catch ex As Exception
-            m_api.setLastError(-105, "put: Saving polling result data failed with error: " & Err.Number & ", " & Err.Description)
+            m_api.setLastError(RxError.ERR_POLL_GEN_FILE, "put: Saving polling result data failed with error: " & Err.Number & ", " & Err.Description)
         End Try
     End Function
 

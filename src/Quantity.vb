@@ -14,7 +14,7 @@ Public Class Quantity
 	Public Function parseXml(ByVal strXmlValue As String) As XmlNode
 		If strXmlValue = Nothing OrElse strXmlValue.Trim() = "" Then
 			parseXml = Nothing
-			Err.Number = -111
+			Err.Number = RxError.ERR_XML_FRAGMENT
 			Err.Description = "Quantity::parseXml: Failed to load the given XML fragment " & strXmlValue
 			Exit Function
 		End If
@@ -49,10 +49,10 @@ Public Class Quantity
 
 	Public Function setNameAndType(ByVal strName As String, ByVal strType As String)
 		If (strType <> IVL_PQ) And (strType <> URG_PQ) Then
-			Err.Number = -30
+			Err.Number = RxError.ERR_QTY_UNKNOWN_TYPE
 			Err.Description = "Quantity::setNameAndType - Unknown type used for quantity."
 		ElseIf (m_type <> "") Then
-			Err.Number = -32
+			Err.Number = RxError.ERR_QTY_TYPE_SET
 			Err.Description = "Quantity type was already set."
 		Else
 			m_type = strType

@@ -30,7 +30,7 @@ Public Class Queuing
 		Try
 			xmlCfg.Load(strApiCfgFile)
 		Catch e As Exception
-			init = m_api.setLastError(-13, "Initialize queuing: Failed to open API config file " & strApiCfgFile)
+			init = m_api.setLastError(RxError.ERR_LOAD_API_CONFIG, "Initialize queuing: Failed to open API config file " & strApiCfgFile)
 			Return init
 		End Try
 		Try
@@ -46,12 +46,12 @@ Public Class Queuing
 
 	Function enableQueuing(ByVal userName As String, ByVal pswd As String, ByVal role As String) As Long Implements IQueuing.enableQueuing
 		If (userName Is Nothing) OrElse (userName.Trim() = "") OrElse (pswd Is Nothing) OrElse (pswd.Trim() = "") Then
-			enableQueuing = m_api.setLastError(-61, "enableQueuing: Argument cannot be empty.")
+			enableQueuing = m_api.setLastError(RxError.ERR_ARG_EMPTY, "enableQueuing: Argument cannot be empty.")
 			Return enableQueuing
 		End If
 		m_api.getLogger().logInfo("enableQueuing")
 		If Not m_initialized Then
-			enableQueuing = m_api.setLastError(-42, "enableQueuing: Failed to initialize the Queuing component.")
+			enableQueuing = m_api.setLastError(RxError.ERR_INIT_QUEUING, "enableQueuing: Failed to initialize the Queuing component.")
 			Return enableQueuing
 		End If
 		sKey = RxCrypto.GenerateKey(pswd)
@@ -69,7 +69,7 @@ Public Class Queuing
 				m_api.getLogger.logInfo("enableQueuing: created data folder for user " & userName)
 				m_enabled = True
 			Catch e2 As Exception
-				enableQueuing = m_api.setLastError(-48, "enableQueuing: Failed to create user data folder: error=" & e2.Message)
+				enableQueuing = m_api.setLastError(RxError.ERR_FOLDER, "enableQueuing: Failed to create user data folder: error=" & e2.Message)
 			End Try
 		End Try
 	End Function
@@ -77,7 +77,7 @@ Public Class Queuing
 	Function put(ByVal msg As String, ByVal ttlType As String) As Long Implements IQueuing.put
 		m_api.getLogger().logInfo("put")
 		If Not m_enabled Then
-			put = m_api.setLastError(-44, "put: Queuing was no enabled.")
+			put = m_api.setLastError(RxError.ERR_QUEUING_DISABLED, "put: Queuing was no enabled.")
 			Return put
 		End If
 		put = 0
@@ -94,14 +94,14 @@ Public Class Queuing
 			Print(iLogicFile, strEncMsg)
 			FileClose(iLogicFile)
 		Catch e As Exception
-			put = m_api.setLastError(-46, "put: Failed to save message to queue: error=" & Err.Number & ", " & Err.Description)
+			put = m_api.setLastError(RxError.ERR_QUEUING, "put: Failed to save message to queue: error=" & Err.Number & ", " & Err.Description)
 		End Try
 	End Function
 
 	Function pull() As String Implements IQueuing.pull
 		m_api.getLogger().logInfo("pull")
 		If Not m_enabled Then
-			m_api.setLastError(-44, "pull: Queuing was no enabled.")
+			m_api.setLastError(RxError.ERR_QUEUING_DISABLED, "pull: Queuing was no enabled.")
 			Return Nothing
 		End If
 		Dim oneMsg As String = Nothing
@@ -135,7 +135,7 @@ Public Class Queuing
 					Kill(sFullPath)
 				Catch er As Exception
 					FileClose(iLogicFile)
-					m_api.setLastError(-49, "pull: Failed to read queued message: error=" & er.Message)
+					m_api.setLastError(RxError.ERR_QUEUING_READ, "pull: Failed to read queued message: error=" & er.Message)
 				End Try
 				If oneMsg.StartsWith("<") Then
 					Exit For
@@ -144,7 +144,7 @@ Public Class Queuing
 					oneMsg = Nothing
 				End If
 			Catch e As Exception
-				m_api.setLastError(-49, "pull: Failed to read queued message: error=" & e.Message)
+				m_api.setLastError(RxError.ERR_QUEUING_READ, "pull: Failed to read queued message: error=" & e.Message)
 			End Try
 		Next
 
@@ -154,7 +154,7 @@ Public Class Queuing
 	Function discardQueue() As Long Implements IQueuing.discardQueue
 		m_api.getLogger().logInfo("discardQueue")
 		If Not m_enabled Then
-			discardQueue = m_api.setLastError(-44, "discardQueue: Queuing was no enabled.")
+			discardQueue = m_api.setLastError(RxError.ERR_QUEUING_DISABLED, "discardQueue: Queuing was no enabled.")
 			Return discardQueue
 		End If
 		Dim dir As New DirectoryInfo(m_folder)

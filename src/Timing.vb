@@ -54,7 +54,7 @@ Public Class Timing
         ' input take this path. Only this path sets Err; a parse failure below returns Nothing
         ' without setting it.
         If strXmlValue = Nothing OrElse strXmlValue.Trim = "" Then
-            Err.Number = -111 ' The XML fragment was invalid, empty or corrupt
+            Err.Number = RxError.ERR_XML_FRAGMENT ' The XML fragment was invalid, empty or corrupt
             Err.Description = "Timing::parseXml: Failed to load the given XML fragment " & strXmlValue
             Exit Function
         End If

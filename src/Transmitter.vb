@@ -176,13 +176,13 @@ Public Class Transmitter
         Try
             apiConfigDoc.Load(strApiCfgFile)
         Catch ex As Exception
-            Return m_api.setLastError(-13, "Initialize: Failed to open API config file " & strApiCfgFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_API_CONFIG, "Initialize: Failed to open API config file " & strApiCfgFile)
         End Try
 
         ' Find the territory specific configuration file 
         ' Open the Territory specific configuration file for the selected territory
         nodeTerritoryConfig = apiConfigDoc.SelectSingleNode("//CONFIG/TERRITORY[@NAME='" & territory & "']")
-        If nodeTerritoryConfig Is Nothing Then Return m_api.setLastError(-3, "Initialize Transmitter: Failed to find territory " & territory & " in " & strApiCfgFile)
+        If nodeTerritoryConfig Is Nothing Then Return m_api.setLastError(RxError.ERR_LOAD_TERRITORY_CFG, "Initialize Transmitter: Failed to find territory " & territory & " in " & strApiCfgFile)
         ' Strip the API foler, then concatenate the territory config file folder
         strTerritoryConfigFile = RxUtils.getApiFolder & nodeTerritoryConfig.SelectSingleNode("@CONFIG").Value
         Try
@@ -190,19 +190,19 @@ Public Class Transmitter
         Catch ex As Exception
             ' Each configuration file has its own error code, which tells the caller which load
             ' failed.
-            Return m_api.setLastError(-3, "Initialize Transmitter: Failed to load territory configuration file " & strTerritoryConfigFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_TERRITORY_CFG, "Initialize Transmitter: Failed to load territory configuration file " & strTerritoryConfigFile)
         End Try
 
         ' Find the domain specific configuration file 
         ' Open the Domain specific configuration file for the selected domain
         nodeDomainConfig = nodeTerritoryConfig.SelectSingleNode("DOMAIN[@NAME='" & domain & "']")
-        If nodeDomainConfig Is Nothing Then Return m_api.setLastError(-4, "Initialize Transmitter: Failed to find domain " & domain & " in " & strApiCfgFile)
+        If nodeDomainConfig Is Nothing Then Return m_api.setLastError(RxError.ERR_LOAD_DOMAIN_CFG, "Initialize Transmitter: Failed to find domain " & domain & " in " & strApiCfgFile)
         ' Strip the API foler, then concatenate the territory config file folder
         strDomainConfigFile = RxUtils.getApiFolder & nodeDomainConfig.SelectSingleNode("@CONFIG").Value
         Try
             m_domainCfgDoc.Load(strDomainConfigFile)
         Catch ex As Exception
-            Return m_api.setLastError(-4, "Initialize Transmitter: Failed to load domain configuration file " & strDomainConfigFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_DOMAIN_CFG, "Initialize Transmitter: Failed to load domain configuration file " & strDomainConfigFile)
         End Try
 
         ' Configurable format of the creation time
@@ -237,18 +237,18 @@ Public Class Transmitter
         m_api.getLogger().logInfo("(Transmitter::setUserCredentials) setUserCredentials(" & userName & ", ***, " & role & ")")
 
         If Not m_initialized Then
-            Return m_api.setLastError(-50, "Failed to initialize the Transmitter component.")
+            Return m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component.")
         End If
         ' VB's = treats Nothing as equal to "", so this check does not throw for Nothing. The role
         ' may be empty, but not Nothing.
         If userName Is Nothing Or userName = "" Then
-            Return m_api.setLastError(-51, "User name may not be empty.")
+            Return m_api.setLastError(RxError.ERR_USER_NAME, "User name may not be empty.")
         End If
         If password Is Nothing Or password = "" Then
-            Return m_api.setLastError(-52, "Password may not be empty.")
+            Return m_api.setLastError(RxError.ERR_PASSWORD, "Password may not be empty.")
         End If
         If role Is Nothing Then
-            Return m_api.setLastError(-53, "EHR role may not be null.")
+            Return m_api.setLastError(RxError.ERR_ROLE, "EHR role may not be null.")
         End If
 
         m_userName = userName
@@ -273,12 +273,12 @@ Public Class Transmitter
         m_api.getLogger().logInfo("(Transmitter::addXmlToHeader) addXmlToHeader:" & strName & "=" & innerXml)
 
         If Not m_initialized Then
-            Return m_api.setLastError(-50, "Failed to initialize the Transmitter component.")
+            Return m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component.")
         End If
 
         ' A name made only of whitespace is rejected too.
         If strName = Nothing OrElse strName.Trim() = "" Then
-            Return m_api.setLastError(-111, "addXmlToHeader: Failed to load the given XML fragment " & strName)
+            Return m_api.setLastError(RxError.ERR_XML_FRAGMENT, "addXmlToHeader: Failed to load the given XML fragment " & strName)
         End If
 
         Dim nodeExtraHeader As New CustomHeaderNode(strPrefix, strNamespace, strName, innerXml)
@@ -293,11 +293,11 @@ Public Class Transmitter
         m_api.getLogger().logInfo("(Transmitter::removeXmlFromHeader) removeXmlFromHeader:" & strName)
 
         If Not m_initialized Then
-            Return m_api.setLastError(-50, "Failed to initialize the Transmitter component.")
+            Return m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component.")
         End If
 
         If strName = Nothing Or strName.Trim() = "" Then
-            Return m_api.setLastError(-111, "removeXmlFromHeader: Failed to load the given XML fragment " & strName)
+            Return m_api.setLastError(RxError.ERR_XML_FRAGMENT, "removeXmlFromHeader: Failed to load the given XML fragment " & strName)
         End If
 
         Dim nodeExtraHeader As CustomHeaderNode
@@ -320,7 +320,7 @@ Public Class Transmitter
     ' Returns: null if error or no server selected
     Public Function getServer() As String Implements ITransmitter.getServer
         If Not m_initialized Then
-            m_api.setLastError(-50, "Failed to initialize the Transmitter component.")
+            m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component.")
             Return Nothing
         End If
 
@@ -335,11 +335,11 @@ Public Class Transmitter
         m_api.getLogger().logInfo("(Transmitter::setServer) setServer(" & strServerName & ")")
 
         If Not m_initialized Then
-            Return m_api.setLastError(-50, "Failed to initialize the Transmitter component.")
+            Return m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component.")
         End If
 
         If strServerName = Nothing Or "" = strServerName Then
-            Return m_api.setLastError(-15, "setServer: Server name (exp: 'DORDELIO') must be set before calling this function.")
+            Return m_api.setLastError(RxError.ERR_SET_SERVER, "setServer: Server name (exp: 'DORDELIO') must be set before calling this function.")
         End If
         m_serverName = strServerName
 
@@ -351,7 +351,7 @@ Public Class Transmitter
         Try
             m_serverUrl = serverDoc.SelectSingleNode("URL").InnerText
         Catch ex As Exception
-            Return m_api.setLastError(-18, "setServer: Failed to find in territory.cfg definition of the server named " & strServerName)
+            Return m_api.setLastError(RxError.ERR_SERVER_NAME, "setServer: Failed to find in territory.cfg definition of the server named " & strServerName)
         End Try
 
         ' This order MUST be preserved:
@@ -378,17 +378,17 @@ Public Class Transmitter
     Public Function send(ByVal strMsg As String) As Long Implements ITransmitter.send
 
         If Not m_initialized Then
-            Return m_api.setLastError(-50, "Failed to initialize the Transmitter component.")
+            Return m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component.")
         End If
 
         ' m_serverUrl is set only by setServer.
         If m_serverUrl Is Nothing Then
-            Return m_api.setLastError(-15, "Server name (exp: 'DORDELIO') must be set before calling this function.")
+            Return m_api.setLastError(RxError.ERR_SET_SERVER, "Server name (exp: 'DORDELIO') must be set before calling this function.")
         End If
 
         ' Both values are set only by a successful setUserCredentials.
         If m_userName Is Nothing Or m_password Is Nothing Then
-            Return m_api.setLastError(-19, "Credentials must be set before calling this function.")
+            Return m_api.setLastError(RxError.ERR_CREDENTIALS, "Credentials must be set before calling this function.")
         End If
 
         ' REFACTORING on 20161021:
@@ -510,14 +510,14 @@ Public Class Transmitter
                     ' values are retried. With no phrases configured, every SOAP fault ends the
                     ' call with -17.
                     If Not IsReasonToRetry(strError) Then
-                        Return m_api.setLastError(-17, strError)
+                        Return m_api.setLastError(RxError.ERR_SEND, strError)
                     End If
                 Catch ex As Exception
                     Dim strError As String = "send: " & ex.Message
                     If ex.InnerException IsNot Nothing Then
                         strError = strError & "; " & ex.InnerException.Message
                     End If
-                    Return m_api.setLastError(-17, strError)
+                    Return m_api.setLastError(RxError.ERR_SEND, strError)
                 End Try
 
                 ' Wait
@@ -546,7 +546,7 @@ Public Class Transmitter
         Loop While bRetryWithCredentials
 
         ' Every attempt ended in a retryable fault.
-        Return m_api.setLastError(-17, "send: no reply after " & m_nRetries & " tries")
+        Return m_api.setLastError(RxError.ERR_SEND, "send: no reply after " & m_nRetries & " tries")
     End Function
 
     '-------------------------------------------------------------------------------
@@ -555,7 +555,7 @@ Public Class Transmitter
         m_api.getLogger().logInfo("(Transmitter:getResponse) getResponse")
         If Not m_initialized Then
             ' Before init, the error code is returned as its decimal text.
-            Return CStr(m_api.setLastError(-50, "Failed to initialize the Transmitter component."))
+            Return CStr(m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component."))
         End If
 
         ' After any recorded error the response is an empty string, even if an older response is
@@ -598,18 +598,18 @@ Public Class Transmitter
         Dim locAndOp As XmlNode
         locAndOp = m_domainCfgDoc.SelectSingleNode("/DOMAIN/MSG_TYPES/TYPE[INTERACTION_ID='" & interactionId & "']")
         If locAndOp Is Nothing Then
-            Return m_api.setLastError(-2, "FindLocationAndOperation: Failed to find in the domain file a message named " & interactionId)
+            Return m_api.setLastError(RxError.ERR_MSG_NAME_NOT_FOUND, "FindLocationAndOperation: Failed to find in the domain file a message named " & interactionId)
         End If
 
         Try
             m_strLocation = locAndOp.SelectSingleNode("LOCATION").InnerText.Trim
         Catch ex As Exception
-            Return m_api.setLastError(-10, "FindLocationAndOperation: Failed to find LOCATION for  " & interactionId)
+            Return m_api.setLastError(RxError.ERR_LOCATION_NOT_FOUND, "FindLocationAndOperation: Failed to find LOCATION for  " & interactionId)
         End Try
 
         ' An element present but blank counts as missing.
         If m_strLocation = "" Then
-            Return m_api.setLastError(-10, "FindLocationAndOperation: Failed to find LOCATION for  " & interactionId)
+            Return m_api.setLastError(RxError.ERR_LOCATION_NOT_FOUND, "FindLocationAndOperation: Failed to find LOCATION for  " & interactionId)
         End If
 
         Try
@@ -618,11 +618,11 @@ Public Class Transmitter
             ' becomes "urn:hl7-org:v3:X".
             m_strAction = hl7Namespace & ":" & m_strAction
         Catch ex As Exception
-            Return m_api.setLastError(-11, "FindLocationAndOperation: Failed to find ACTION for  " & interactionId)
+            Return m_api.setLastError(RxError.ERR_ACTION_NOT_FOUND, "FindLocationAndOperation: Failed to find ACTION for  " & interactionId)
         End Try
 
         If m_strAction = "" Then
-            Return m_api.setLastError(-11, "FindLocationAndOperation: Failed to find ACTION for  " & interactionId)
+            Return m_api.setLastError(RxError.ERR_ACTION_NOT_FOUND, "FindLocationAndOperation: Failed to find ACTION for  " & interactionId)
         End If
 
         m_api.getLogger().logInfo("location=" & m_strLocation & ", action=" & m_strAction)
@@ -641,18 +641,18 @@ Public Class Transmitter
         ' Read global path of the service located on server  
         serviceLoc = m_territoryCfgDoc.SelectSingleNode("//TERRITORY/SERVER[@NAME='" & serverName & "']")
         If serviceLoc Is Nothing Then
-            Return m_api.setLastError(-18, "ReadGlobalLocationAndOperation: " & CStr(-18) & serverName)
+            Return m_api.setLastError(RxError.ERR_SERVER_NAME, "ReadGlobalLocationAndOperation: " & CStr(RxError.ERR_SERVER_NAME) & serverName)
         End If
 
         Try
             ' Looked up relative to this SERVER element, like the URL lookup in setServer.
             m_strLocation = serviceLoc.SelectSingleNode("LOCATION").InnerText.Trim
         Catch ex As Exception
-            Return m_api.setLastError(-10, "ReadGlobalLocationAndOperation: Failed to find LOCATION for  " & serverName)
+            Return m_api.setLastError(RxError.ERR_LOCATION_NOT_FOUND, "ReadGlobalLocationAndOperation: Failed to find LOCATION for  " & serverName)
         End Try
 
         If m_strLocation = "" Then
-            Return m_api.setLastError(-10, "ReadGlobalLocationAndOperation: Failed to find LOCATION for  " & serverName)
+            Return m_api.setLastError(RxError.ERR_LOCATION_NOT_FOUND, "ReadGlobalLocationAndOperation: Failed to find LOCATION for  " & serverName)
         End If
 
         m_api.getLogger().logInfo("location=" & m_strLocation)
@@ -662,7 +662,7 @@ Public Class Transmitter
             ' namespace prefix and may be empty.
             m_strAction = serviceLoc.SelectSingleNode("ACTION").InnerText.Trim
         Catch ex As Exception
-            Return m_api.setLastError(-12, "ReadGlobalLocationAndOperation: Failed to find OPERATION for  " & serverName)
+            Return m_api.setLastError(RxError.ERR_OPERATION_NOT_FOUND, "ReadGlobalLocationAndOperation: Failed to find OPERATION for  " & serverName)
         End Try
 
         Return 0
@@ -699,7 +699,7 @@ Public Class Transmitter
     Public Function enableCompression() As Long Implements ITransmitter.enableCompression
         m_api.getLogger().logInfo("enableCompression")
         If Not m_initialized Then
-            Return m_api.setLastError(-50, "Failed to initialize the Transmitter component.")
+            Return m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component.")
         End If
         m_compressionEnabled = True
         Return 0
@@ -709,7 +709,7 @@ Public Class Transmitter
     Public Function disableCompression() As Long Implements ITransmitter.disableCompression
         m_api.getLogger().logInfo("disableCompression")
         If Not m_initialized Then
-            Return m_api.setLastError(-50, "Failed to initialize the Transmitter component.")
+            Return m_api.setLastError(RxError.ERR_INIT_TRANSMITTER, "Failed to initialize the Transmitter component.")
         End If
         m_compressionEnabled = False
         Return 0
@@ -758,7 +758,7 @@ Public Class Transmitter
                 webUri = New Uri(m_serverUrl & m_strLocation)
             End If
         Catch ex As Exception
-            Return m_api.setLastError(-57, "send: Bad definition for server URL: " & m_serverUrl)
+            Return m_api.setLastError(RxError.ERR_INCORRECT_URI, "send: Bad definition for server URL: " & m_serverUrl)
         End Try
 
         Dim rxClient As New RxSoapClient(m_api.getLogger(), webUri)
