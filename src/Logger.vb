@@ -36,8 +36,8 @@ Public Class Logger
     ''' <summary>
     ''' Without a LEVEL node, the logger keeps these defaults: level 1 and the name "ERROR".
     ''' </summary>
-    Dim m_level As Integer = 1
-    Dim m_strLevel As String = "ERROR"
+    Dim m_level As Integer = nLEVEL_ERROR
+    Dim m_strLevel As String = sERROR
     Dim m_fileNumber As Integer
     Dim m_maxFileLen As Integer = 500000
 
@@ -163,27 +163,27 @@ Public Class Logger
 
     Public Function logWarning(ByVal s As String) As Long Implements ILogging.logWarning
         ' Either the numeric level or the level name can let an entry through.
-        If m_active And m_enabled AndAlso (m_level > 1 Or m_strLevel = "WARNING" Or m_strLevel = "INFO" Or m_strLevel = "DEBUG") Then
-            PrintLine(m_fileNumber, Now, "WARNING", s)
+        If m_active And m_enabled AndAlso (m_level > nLEVEL_ERROR Or m_strLevel = sWARNING Or m_strLevel = sINFO Or m_strLevel = sDEBUG) Then
+            PrintLine(m_fileNumber, Now, sWARNING, s)
         End If
     End Function
 
     Public Function logDebug(ByVal s As String) As Long Implements ILogging.logDebug
-        If m_active And m_enabled AndAlso (m_level = 4 Or m_strLevel = "DEBUG") Then
-            PrintLine(m_fileNumber, Now, "DEBUG", s)
+        If m_active And m_enabled AndAlso (m_level = nLEVEL_DEBUG Or m_strLevel = sDEBUG) Then
+            PrintLine(m_fileNumber, Now, sDEBUG, s)
         End If
     End Function
 
     Public Function logInfo(ByVal s As String) As Long Implements ILogging.logInfo
-        If m_active And m_enabled AndAlso (m_level = 3 Or m_level = 4 Or m_strLevel = "INFO" Or m_strLevel = "DEBUG") Then
-            PrintLine(m_fileNumber, Now, "INFO", s)
+        If m_active And m_enabled AndAlso (m_level = nLEVEL_INFO Or m_level = nLEVEL_DEBUG Or m_strLevel = sINFO Or m_strLevel = sDEBUG) Then
+            PrintLine(m_fileNumber, Now, sINFO, s)
         End If
     End Function
 
     Public Function logError(ByVal s As String) As Long Implements ILogging.logError
         ' Errors pass no level check. Only m_active and m_enabled suppress them.
         If m_active And m_enabled Then
-            PrintLine(m_fileNumber, Now, "ERROR", s)
+            PrintLine(m_fileNumber, Now, sERROR, s)
         End If
     End Function
 

@@ -360,7 +360,7 @@ errHandler:
 
             buildPollNext = m_xmldoc.InnerXml
             '//--------DEBUGGING---------------
-            If m_api.getLogger.getLevel > 1 Then
+            If m_api.getLogger.getLevel > m_api.getLogger.LEVEL_ERROR Then
                 ' When the log level is above 1, each PollNext overwrites this single debug copy.
                 m_xmldoc.Save(RxUtils.getApiFolder() & "data/LastMsg.xml")
             End If

@@ -674,7 +674,7 @@ Public Class Transmitter
     Private Sub SaveResponse()
         m_api.getLogger().logInfo("SaveResponse")
         ' Save the response in a file
-        If m_api.getLogger().getLevel() > 1 Then
+        If m_api.getLogger().getLevel() > m_api.getLogger().LEVEL_ERROR() Then
             Try
                 Dim strFileName As String = System.IO.Path.GetTempFileName
                 m_xmldoc.Save(strFileName)
