@@ -142,9 +142,9 @@ Friend Class CustomEncryptionOutFilter
     Private Function hashString(sourceStr As String) As String
         ' The 20-byte SHA-1 digest always becomes 28 Base64 characters, even for an empty
         ' password. A Nothing password throws.
-        Dim hashedBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(sourceStr)
+        Dim sourceBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(sourceStr)
         Dim sha As New System.Security.Cryptography.SHA1Managed()
-        Dim hashValue() As Byte = sha.ComputeHash(hashedBytes)
+        Dim hashValue() As Byte = sha.ComputeHash(sourceBytes)
         Return Convert.ToBase64String(hashValue)
     End Function
 

@@ -16,7 +16,7 @@ Friend Class CustomExtraHeaderOutFilter
         Dim objSoapHeader As XmlElement = envelope.Header
 
         Dim extraHeaderNode As CustomHeaderNode
-        Dim extraHeaderNodeName As XmlElement
+        Dim extraHeaderElement As XmlElement
 
         'add custom header nodes
         Dim j As Integer
@@ -45,11 +45,11 @@ Friend Class CustomExtraHeaderOutFilter
                 End If
 
                 'add fresh copies
-                extraHeaderNodeName = objSoapHeader.OwnerDocument.CreateElement(extraHeaderNode.getPrefix, extraHeaderNode.getName, extraHeaderNode.getNamespace)
+                extraHeaderElement = objSoapHeader.OwnerDocument.CreateElement(extraHeaderNode.getPrefix, extraHeaderNode.getName, extraHeaderNode.getNamespace)
                 ' Set as text, so markup in the stored value is escaped rather than parsed.
-                extraHeaderNodeName.InnerText = extraHeaderNode.getInnerXml
+                extraHeaderElement.InnerText = extraHeaderNode.getInnerXml
                 ' Added at the end of the header.
-                objSoapHeader.AppendChild(extraHeaderNodeName)
+                objSoapHeader.AppendChild(extraHeaderElement)
             Catch ex As Exception
 
             End Try

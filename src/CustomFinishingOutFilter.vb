@@ -58,7 +58,7 @@ Friend Class CustomFinishingOutFilter
 
         ' Fix the wsa namespace on all nodes
         ' Get wsa-version on all nodes
-        Dim strNamespaceWSA As String = "http://www.w3.org/2005/08/addressing/anonymous"
+        Dim strAnonymousAddressWSA As String = "http://www.w3.org/2005/08/addressing/anonymous"
 
         ' The leading // searches the whole document, so matching elements outside the header are
         ' rewritten too.
@@ -172,10 +172,10 @@ Friend Class CustomFinishingOutFilter
             Dim objWSAReplyToAddress As XmlNode = objSoapHeader.SelectSingleNode("//wsa:ReplyTo/wsa:Address", objNSM)
             If Not objWSAReplyToAddress Is Nothing Then
                 ' ReplyToAddress exists, just reset the value if necessary
-                If objWSAReplyTo.InnerText = strNamespaceWSA Then
+                If objWSAReplyTo.InnerText = strAnonymousAddressWSA Then
                     objWSAReplyToAddress.InnerText = objWSAReplyTo.InnerText
                 Else
-                    objWSAReplyToAddress.InnerText = strNamespaceWSA
+                    objWSAReplyToAddress.InnerText = strAnonymousAddressWSA
                 End If
                 ' Clearing the text also drops the Address, which is then put back as the only
                 ' child.
@@ -185,10 +185,10 @@ Friend Class CustomFinishingOutFilter
                 ' ReplyToAddress does not exists, create and reset the value if necessary
                 objWSAReplyToAddress = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI.ToString())
                 ' Both outcomes set the anonymous address.
-                If objWSAReplyTo.InnerText = strNamespaceWSA Then
+                If objWSAReplyTo.InnerText = strAnonymousAddressWSA Then
                     objWSAReplyToAddress.InnerText = objWSAReplyTo.InnerText
                 Else
-                    objWSAReplyToAddress.InnerText = strNamespaceWSA
+                    objWSAReplyToAddress.InnerText = strAnonymousAddressWSA
                 End If
                 ' Clearing the text drops any earlier content, so after the append ReplyTo holds
                 ' only the Address.
@@ -199,7 +199,7 @@ Friend Class CustomFinishingOutFilter
             ' should create whole part
             Dim childNodeParent As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "ReplyTo", wsaNamespaceURI.ToString())
             Dim childNode As XmlNode = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI.ToString())
-            childNode.InnerText = strNamespaceWSA
+            childNode.InnerText = strAnonymousAddressWSA
             childNodeParent.AppendChild(childNode)
             ' A newly created ReplyTo goes at the end of the header and holds the anonymous
             ' address.

@@ -50,11 +50,11 @@ Friend Class CustomNoHeaderOutFilter
         ' AppendChild moves the node out of the body and into necst.
         soapsdk4Necst.AppendChild(BodyNode)
 
-        Dim ss As String = soapsdk4Necst.InnerXml
+        Dim payloadXml As String = soapsdk4Necst.InnerXml
         soapsdk4Necst.RemoveChild(BodyNode) ' remove xml content
         ' Setting InnerText escapes the markup, so "<a/>" is sent as "&lt;a/&gt;" and the service
         ' receives text, not XML.
-        soapsdk4Necst.InnerText = ss ' add the content as escaped text (Message)
+        soapsdk4Necst.InnerText = payloadXml ' add the content as escaped text (Message)
 
         soapsdk4Usip3.AppendChild(soapsdk4Necst)
 

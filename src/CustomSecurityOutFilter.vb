@@ -35,16 +35,16 @@ Friend Class CustomSecurityOutFilter
 
         ' ===== PATCH FOR MESSAGE ID or ENCRYPTION ISSUE =====
 
-        Dim bodyNode As XmlNodeList
+        Dim encryptNodes As XmlNodeList
         ' The leading // searches the whole document, not only the body, for every element with an
         ' ENCRYPT attribute.
-        bodyNode = envelope.Body.SelectNodes("//*[@ENCRYPT]")
+        encryptNodes = envelope.Body.SelectNodes("//*[@ENCRYPT]")
 
         ' WARNING ... FIX follows .. works with current IAG ...
         ' Encryption is disabled from IAG as of 2009-06-23
-        If (Not bodyNode Is Nothing) Then
-            For i = 0 To bodyNode.Count - 1
-                Dim n = bodyNode.Item(i)
+        If (Not encryptNodes Is Nothing) Then
+            For i = 0 To encryptNodes.Count - 1
+                Dim n = encryptNodes.Item(i)
                 ' The marker and its wsu:Id are stripped so that none of these nodes leave flagged
                 ' for encryption. RemoveNamedItem does nothing when the attribute is absent.
                 n.Attributes.RemoveNamedItem("ENCRYPT")

@@ -79,15 +79,15 @@ Public Class CustomTestOutFilter
 
     Public Overrides Function ProcessMessage(ByVal envelope As SoapEnvelope) As SoapFilterResult
 
-        Dim root As XmlElement = envelope.Header
-        Dim root2 As XmlElement = envelope.Body
+        Dim header As XmlElement = envelope.Header
+        Dim body As XmlElement = envelope.Body
         Dim soapEnvelope As XmlElement = envelope.Envelope
         ' The root's wsa prefix is redeclared to the 2005/08 namespace. The old-namespace elements
         ' below are rebuilt to match.
         soapEnvelope.RemoveAttribute("xmlns:wsa")
         soapEnvelope.SetAttribute("xmlns:wsa", wsaNamespaceURI)
 
-        Dim nsmgr As XmlNamespaceManager = New XmlNamespaceManager(root.OwnerDocument.NameTable)
+        Dim nsmgr As XmlNamespaceManager = New XmlNamespaceManager(header.OwnerDocument.NameTable)
         nsmgr.AddNamespace("wsse", "http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-secext-1.0.xsd")
         nsmgr.AddNamespace("wsu", "http://docs.oasis-open.org/wss/2004/01/oasis-200401-wss-wssecurity-utility-1.0.xsd")
         nsmgr.AddNamespace("wsa", wsaNamespaceURI)
@@ -96,7 +96,7 @@ Public Class CustomTestOutFilter
 
         ' change the addressing namespace from   http://schemas.xmlsoap.org/ws/2004/08/addressing
         'to http://www.w3.org/2005/08/addressing in the header
-        Dim addrNodes As XmlNodeList = root.SelectNodes("//*[namespace-uri()='" & oldWsaNamespaceURI & "' ]", nsmgr)
+        Dim addrNodes As XmlNodeList = header.SelectNodes("//*[namespace-uri()='" & oldWsaNamespaceURI & "' ]", nsmgr)
         Dim count As Long = addrNodes.Count
         Dim counter As Long = 0
         Dim addrNode As XmlNode
@@ -106,7 +106,7 @@ Public Class CustomTestOutFilter
             If Not addrNode Is Nothing Then
                 ' Only the text is copied: attributes and child elements are lost, and the new
                 ' node goes to the end of its parent.
-                Dim newNode As XmlElement = root.OwnerDocument.CreateElement("wsa", addrNode.LocalName, wsaNamespaceURI)
+                Dim newNode As XmlElement = header.OwnerDocument.CreateElement("wsa", addrNode.LocalName, wsaNamespaceURI)
                 newNode.InnerText = addrNode.InnerText
                 addrNode.ParentNode.AppendChild(newNode)
                 addrNode.ParentNode.RemoveChild(addrNode)
@@ -119,32 +119,32 @@ Public Class CustomTestOutFilter
         Try
             ' The first creationTime anywhere in the document is used, with local time. If none is
             ' found, the exception is swallowed and the body is left unchanged.
-            Dim nodeCrTime As XmlAttribute = root2.SelectSingleNode("//hl7:creationTime/@value", nsmgr)
+            Dim nodeCrTime As XmlAttribute = body.SelectSingleNode("//hl7:creationTime/@value", nsmgr)
             nodeCrTime.Value = Format(Now, m_creationTimeFormat)
         Catch ex As Exception
             'nothing to do
         End Try
 
         'set the action element in the header
-        Dim act As XmlNode = root.SelectSingleNode("//wsa:Action", nsmgr)
+        Dim act As XmlNode = header.SelectSingleNode("//wsa:Action", nsmgr)
         If Not act Is Nothing Then
             act.InnerText = m_strAction
         End If
 
         'Remove the MessageID from the header
-        Dim messageID As XmlNode = root.SelectSingleNode("//wsa:MessageID", nsmgr)
+        Dim messageID As XmlNode = header.SelectSingleNode("//wsa:MessageID", nsmgr)
         If Not messageID Is Nothing Then
             messageID.ParentNode.RemoveChild(messageID)
         End If
 
         'Remove the ReplyTo from the header
-        Dim replyTo As XmlNode = root.SelectSingleNode("//wsa:ReplyTo", nsmgr)
+        Dim replyTo As XmlNode = header.SelectSingleNode("//wsa:ReplyTo", nsmgr)
         If Not replyTo Is Nothing Then
             replyTo.ParentNode.RemoveChild(replyTo)
         End If
 
         'Remove the To from the header
-        Dim toChild As XmlNode = root.SelectSingleNode("//wsa:To", nsmgr)
+        Dim toChild As XmlNode = header.SelectSingleNode("//wsa:To", nsmgr)
         If Not toChild Is Nothing Then
             toChild.ParentNode.RemoveChild(toChild)
         End If

@@ -710,15 +710,15 @@ ProcError:
         End If
         m_api.getLogger().logInfo("loadResponse: interactionId=" & m_strInteractionId)
 
-        Dim strTemplateCfgFile As String = nodeMessage.SelectSingleNode("MAPPING").InnerText.Trim()
+        Dim strMappingCfgFile As String = nodeMessage.SelectSingleNode("MAPPING").InnerText.Trim()
         Try
-            m_xmlMap.Load(m_strDomainPath & strTemplateCfgFile)
+            m_xmlMap.Load(m_strDomainPath & strMappingCfgFile)
             ' Name lookups for reading start again at the map root.
             m_crtNodeInMap = m_xmlMap.DocumentElement
         Catch e As Exception
-            Return m_api.setLastError(RxError.ERR_LOAD_MAPPING, "loadResponse: Failed to load mapping file " & strTemplateCfgFile)
+            Return m_api.setLastError(RxError.ERR_LOAD_MAPPING, "loadResponse: Failed to load mapping file " & strMappingCfgFile)
         End Try
-        m_api.getLogger().logInfo("loadResponse: loaded mapping file " & m_strDomainPath & strTemplateCfgFile)
+        m_api.getLogger().logInfo("loadResponse: loaded mapping file " & m_strDomainPath & strMappingCfgFile)
 
         Return 0
     End Function
@@ -1384,10 +1384,10 @@ ProcError:
 
         ' NEW is stripped only after the removal pass, which relies on it; the finished request
         ' carries no NEW attributes.
-        Dim _nodeList As Xml.XmlNodeList = m_xmldoc.SelectNodes("//*[@NEW]")
-        Dim _existingSiblingNodeIter As Collections.IEnumerator = _nodeList.GetEnumerator
-        Do While _existingSiblingNodeIter.MoveNext()
-            nodeExistingInDoc = CType(_existingSiblingNodeIter.Current, XmlElement)
+        Dim nodesWithNewAttr As Xml.XmlNodeList = m_xmldoc.SelectNodes("//*[@NEW]")
+        Dim nodeWithNewAttrIter As Collections.IEnumerator = nodesWithNewAttr.GetEnumerator
+        Do While nodeWithNewAttrIter.MoveNext()
+            nodeExistingInDoc = CType(nodeWithNewAttrIter.Current, XmlElement)
             nodeExistingInDoc.Attributes.RemoveNamedItem("NEW")
         Loop
         'OK all flags are reset

@@ -138,8 +138,8 @@ Public Class Polling : Implements IPolling
             Return m_api.setLastError(RxError.ERR_POLLING_DISABLED, "poll: Polling was no enabled.")
         End If
 
-        Dim ltmp As Long = -1
-        Dim sMsg, norm_PollRequest As String
+        Dim lResult As Long = -1
+        Dim sMsg, sRequest As String
         Dim bFileOpened As Boolean
         Dim bMoreToSend As Boolean
         Dim sErr As String
@@ -159,16 +159,16 @@ Public Class Polling : Implements IPolling
         ' value before each request, so MSG_ID "1000" gives PollNext ids 1001, 1002, and so on.
         gnNextMsgID = CInt(gsPollMsgID)
 
-        norm_PollRequest = sPollRequest
+        sRequest = sPollRequest
         bFileOpened = False
         bMoreToSend = True
         sErr = ""
         While (bMoreToSend)
 
-            ltmp = m_api.send(norm_PollRequest)
-            If ltmp = 0 Then ltmp = m_api.loadResponse(m_api.getResponse())
+            lResult = m_api.send(sRequest)
+            If lResult = 0 Then lResult = m_api.loadResponse(m_api.getResponse())
 
-            If ltmp <> 0 Then
+            If lResult <> 0 Then
                 poll = m_api.setLastError(RxError.ERR_COMM, "poll: Communication/SOAP failure. | " & m_api.getLastError())
                 bMoreToSend = False
 
@@ -204,8 +204,8 @@ Public Class Polling : Implements IPolling
                             If m_api.getCurrentType() <> "" Then
                                 sMsg = m_api.getValue("MSG_ID")
                                 '// Build a  PollNext msg using the MSG_ID from the response
-                                norm_PollRequest = buildPollNext(sMsg)
-                                If "" = norm_PollRequest Then
+                                sRequest = buildPollNext(sMsg)
+                                If "" = sRequest Then
                                     poll = m_api.setLastError(RxError.ERR_POLL_NEXT, "poll: Failed to build PollNext request message.")
                                     bMoreToSend = False
                                 End If
@@ -324,7 +324,7 @@ errHandler:
     Private Function buildPollNext(sLastResponseID As String) As String
 
         Dim node As XmlNode
-        Dim docnode1 As XmlElement
+        Dim docElement As XmlElement
 
         ' The last error is cleared because, with Resume Next below, success is judged only by the
         ' error number at the end.
@@ -342,11 +342,11 @@ errHandler:
         m_api.setValue("TARGET_MSG", sLastResponseID, False)
 
         ' Add the attention tags
-        docnode1 = m_xmldoc.DocumentElement
+        docElement = m_xmldoc.DocumentElement
         ' AppendChild moves each node into the current document element. A Nothing result stops
         ' the loop and marks the build as failed.
         For Each node In glistAttn
-            node = docnode1.AppendChild(node)
+            node = docElement.AppendChild(node)
             If node Is Nothing Then
                 m_api.setLastError(RxError.ERR_POLL_NEXT, "BuildPollNext: failed to restore attentionLine nodes.")
                 Exit For

@@ -344,24 +344,24 @@ Public Class Transmitter
         m_serverName = strServerName
 
         ' Read the VAN specific configuration
-        Dim serverDoc As XmlNode
-        serverDoc = m_territoryCfgDoc.SelectSingleNode("//TERRITORY/SERVER[@NAME='" & strServerName & "']")
+        Dim serverNode As XmlNode
+        serverNode = m_territoryCfgDoc.SelectSingleNode("//TERRITORY/SERVER[@NAME='" & strServerName & "']")
         ' If no SERVER has this NAME, or it has no URL, the lookup below throws, which is reported
         ' as -18.
         Try
-            m_serverUrl = serverDoc.SelectSingleNode("URL").InnerText
+            m_serverUrl = serverNode.SelectSingleNode("URL").InnerText
         Catch ex As Exception
             Return m_api.setLastError(RxError.ERR_SERVER_NAME, "setServer: Failed to find in territory.cfg definition of the server named " & strServerName)
         End Try
 
         ' This order MUST be preserved:
-        ReadTimeout(serverDoc)
-        ReadNumberOfRetries(serverDoc)
-        ReadWaitTimeBetweenRetries(serverDoc)
-        ReadCompressionSettings(serverDoc)
-        ReadSoapFaultsForRetry(serverDoc)
-        ReadHowToIdMessage(serverDoc)
-        ReadIsEmptySoapHeader(serverDoc)
+        ReadTimeout(serverNode)
+        ReadNumberOfRetries(serverNode)
+        ReadWaitTimeBetweenRetries(serverNode)
+        ReadCompressionSettings(serverNode)
+        ReadSoapFaultsForRetry(serverNode)
+        ReadHowToIdMessage(serverNode)
+        ReadIsEmptySoapHeader(serverNode)
 
         ' Logs the values actually in effect after range checks and fallbacks.
         m_api.getLogger().logInfo("(Transmitter::setServer) retries=" & CStr(m_nRetries) & ", timeout=" & CStr(m_nTimeout) & "ms, retry wait=" & CStr(m_nRetryWait) & "ms")
@@ -804,14 +804,14 @@ Public Class Transmitter
 
                 ' The assertions run in the order they are added here, and the trace assertion is
                 ' added last.
-                Dim authenticatedPolict As New Policy
-                authenticatedPolict.Assertions.Add(New CustomEncryptionAssertion(transmissionSecurityMode, m_userName, m_password, m_authToken, m_api.getLogger(), m_creationTimeFormatFlag))
-                authenticatedPolict.Assertions.Add(New CustomSecurityAssertion(transmissionSecurityMode, m_userName, m_password, m_authToken, m_api.getLogger()))
-                authenticatedPolict.Assertions.Add(New CustomFinishingAssertion(m_ehrRole, m_api.getLanguage(), m_strAction, m_api.getMessageId(), m_strMessageIdSource))
-                authenticatedPolict.Assertions.Add(New CustomExtraHeaderAssertion(m_extraHeaderElements))
-                authenticatedPolict.Assertions.Add(New CustomTraceAssertion(m_api.getLogger(), Me, m_strLocation, m_interactionID))
+                Dim authenticatedPolicy As New Policy
+                authenticatedPolicy.Assertions.Add(New CustomEncryptionAssertion(transmissionSecurityMode, m_userName, m_password, m_authToken, m_api.getLogger(), m_creationTimeFormatFlag))
+                authenticatedPolicy.Assertions.Add(New CustomSecurityAssertion(transmissionSecurityMode, m_userName, m_password, m_authToken, m_api.getLogger()))
+                authenticatedPolicy.Assertions.Add(New CustomFinishingAssertion(m_ehrRole, m_api.getLanguage(), m_strAction, m_api.getMessageId(), m_strMessageIdSource))
+                authenticatedPolicy.Assertions.Add(New CustomExtraHeaderAssertion(m_extraHeaderElements))
+                authenticatedPolicy.Assertions.Add(New CustomTraceAssertion(m_api.getLogger(), Me, m_strLocation, m_interactionID))
 
-                rxClient.SetPolicy(authenticatedPolict)
+                rxClient.SetPolicy(authenticatedPolicy)
             End If
         End If
 
