@@ -82,7 +82,7 @@ Friend Class CustomEncryptionOutFilter
         Try
             ' Uses local time, and only the first creationTime in the document is set. If there is
             ' none, a warning is logged and the message is still sent.
-            CType(body.SelectSingleNode("//hl7:creationTime/@value", nsm), System.Xml.XmlAttribute).Value = Format(Now(), m_creationTimeFormat)
+            body.SelectSingleNode("//hl7:creationTime/@value", nsm).Value = Format(Now(), m_creationTimeFormat)
             m_logger.logDebug("creationTime format is " + m_creationTimeFormat)
         Catch ex As Exception
             m_logger.logWarning("creationTime/@value was not found in the current message, therefore was not re-set")

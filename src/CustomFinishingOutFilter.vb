@@ -72,7 +72,7 @@ Friend Class CustomFinishingOutFilter
             If Not objNode Is Nothing Then
                 ' Only the local name and text are copied. Attributes and child elements of the
                 ' old node are dropped, and the new node goes to the end of the same parent.
-                Dim childNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", objNode.LocalName, wsaNamespaceURI.ToString())
+                Dim childNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", objNode.LocalName, wsaNamespaceURI)
                 childNode.InnerText = objNode.InnerText
                 objNode.ParentNode.AppendChild(childNode)
                 objNode.ParentNode.RemoveChild(objNode)
@@ -129,7 +129,7 @@ Friend Class CustomFinishingOutFilter
 
         Else
             ' code to insert Address node if none exists
-            Dim childNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "To", wsaNamespaceURI.ToString())
+            Dim childNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "To", wsaNamespaceURI)
             childNode.InnerText = strTo
             Dim endpointAttr As XmlAttribute = childNode.OwnerDocument.CreateAttribute("endpointID")
             endpointAttr.InnerText = strEndpointId
@@ -155,8 +155,8 @@ Friend Class CustomFinishingOutFilter
 
         Else
             'insert address WSAFrom element here - more code here to build up the From Node
-            Dim childNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "From", wsaNamespaceURI.ToString())
-            Dim childaddressNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI.ToString())
+            Dim childNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "From", wsaNamespaceURI)
+            Dim childaddressNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI)
             childaddressNode.InnerText = strFrom
             childNode.AppendChild(childaddressNode)
 
@@ -183,7 +183,7 @@ Friend Class CustomFinishingOutFilter
                 objWSAReplyTo.AppendChild(objWSAReplyToAddress)
             Else
                 ' ReplyToAddress does not exists, create and reset the value if necessary
-                objWSAReplyToAddress = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI.ToString())
+                objWSAReplyToAddress = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI)
                 ' Both outcomes set the anonymous address.
                 If objWSAReplyTo.InnerText = strAnonymousAddressWSA Then
                     objWSAReplyToAddress.InnerText = objWSAReplyTo.InnerText
@@ -197,8 +197,8 @@ Friend Class CustomFinishingOutFilter
             End If
         Else
             ' should create whole part
-            Dim childNodeParent As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "ReplyTo", wsaNamespaceURI.ToString())
-            Dim childNode As XmlNode = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI.ToString())
+            Dim childNodeParent As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "ReplyTo", wsaNamespaceURI)
+            Dim childNode As XmlNode = objSoapHeader.OwnerDocument.CreateElement("wsa", "Address", wsaNamespaceURI)
             childNode.InnerText = strAnonymousAddressWSA
             childNodeParent.AppendChild(childNode)
             ' A newly created ReplyTo goes at the end of the header and holds the anonymous
@@ -237,7 +237,7 @@ Friend Class CustomFinishingOutFilter
 
             Else
 
-                Dim childNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "MessageID", wsaNamespaceURI.ToString())
+                Dim childNode As XmlElement = objSoapHeader.OwnerDocument.CreateElement("wsa", "MessageID", wsaNamespaceURI)
                 childNode.InnerText = "uuid:" & m_strMessageId
                 objSoapHeader.AppendChild(childNode)
             End If

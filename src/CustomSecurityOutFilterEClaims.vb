@@ -93,7 +93,6 @@ Class CustomSecurityOutFilterEClaims
         ' Uses Sha1Managed
         Dim hash As SHA1 = New SHA1Managed()
         Dim shaData As Byte() = hash.ComputeHash(uniData)
-        Dim t As String = System.Convert.ToBase64String(shaData)
-        Return t
+        Return System.Convert.ToBase64String(shaData)
     End Function
 End Class

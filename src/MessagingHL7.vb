@@ -207,8 +207,7 @@ Public Class MessagingHL7
 
         ' Counts all the template's instances of this section, whatever index the map XPATH ends
         ' with.
-        Dim nodes As XmlNodeList = m_xmlTpl.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap))
-        Dim nodeCountInTemplateDoc As Integer = nodes.Count
+        Dim nodeCountInTemplateDoc As Integer = m_xmlTpl.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap)).Count
         If nodeCountInTemplateDoc = 0 Then
             Return m_api.setLastError(RxError.ERR_SECTION_XPATH, "addSection: Bad XPATH (does not identify a node in the template) for section " & strSectionName)
         End If
@@ -369,8 +368,7 @@ Public Class MessagingHL7
             Return Err.Number
         End If
 
-        Dim nodes As Xml.XmlNodeList = m_xmlTpl.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap))
-        Dim nodeCountInTemplateDoc As Integer = nodes.Count
+        Dim nodeCountInTemplateDoc As Integer = m_xmlTpl.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap)).Count
 
         Dim nodesExistingInDoc As Xml.XmlNodeList
         nodesExistingInDoc = m_xmldoc.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap))
@@ -423,8 +421,7 @@ Public Class MessagingHL7
             Return Err.Number
         End If
 
-        Dim nodes As Xml.XmlNodeList = m_xmlTpl.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap))
-        Dim nodeCountInTemplateDoc As Integer = nodes.Count
+        Dim nodeCountInTemplateDoc As Integer = m_xmlTpl.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap)).Count
 
         Dim nodesExistingInDoc As Xml.XmlNodeList
         nodesExistingInDoc = m_xmldoc.SelectNodes(DropLastIndexFromPath(strSectionXpathInMap))
@@ -1682,10 +1679,7 @@ ProcError:
         End If
     End Function
 
-    ''' <summary>
-    ''' Returns a String either way; the Object result is converted on assignment in loadResponse.
-    ''' </summary>
-    Private Function getSoapBodyContent(ByVal soapIn As String) As Object
+    Private Function getSoapBodyContent(ByVal soapIn As String) As String
         Dim xmlSoap As XmlDocument = New XmlDocument
         xmlSoap.LoadXml(soapIn)
         Dim nodeBody As XmlNode = xmlSoap.SelectSingleNode("//*[@ITSVersion]")

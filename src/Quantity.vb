@@ -29,9 +29,7 @@ Public Class Quantity
 	End Function
 
 	Public Function parseLiteral(ByVal strQtyDesc As String) As XmlNode
-		Dim xmlNode As XmlNode
-		xmlNode = m_xmlDoc.ImportNode(m_xmlDoc.FirstChild.FirstChild, True)
-		parseLiteral = xmlNode
+		parseLiteral = m_xmlDoc.ImportNode(m_xmlDoc.FirstChild.FirstChild, True)
 	End Function
 
 	Public Function getNode() As XmlNode

@@ -113,7 +113,7 @@ Public Class Queuing
 		Dim oneFile As FileInfo
 		Dim sFullPath As String
 		For Each oneFile In afiles
-			sFullPath = oneFile.FullName.ToString
+			sFullPath = oneFile.FullName
 			Try
 				Dim iFrom = oneFile.Name.LastIndexOf("@")
 				Dim iTo = oneFile.Name.LastIndexOf(".")

@@ -51,7 +51,7 @@ Friend Class HttpCompressor
         Dim decompressor As New eClaimsAPI.HttpDecompressor(serializationInfo, streamingContext)
         m_UsesProxySemanticsFieldInfo.SetValue(decompressor, m_UsesProxySemanticsFieldInfo.GetValue(response))
         m_ConnectStreamFieldInfo.SetValue(decompressor, m_ConnectStreamFieldInfo.GetValue(response))
-        Return CType(decompressor, WebResponse)
+        Return decompressor
 
     End Function
 
